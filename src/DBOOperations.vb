@@ -268,7 +268,7 @@ Public Class Extensions
                     End If
                 Next
 
-                TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = SourceTable.DefaultView(i)(PivotValueColumn)
+                TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = If(PivotAction = PivotAction.Count, 1, SourceTable.DefaultView(i)(PivotValueColumn))
 
                 TargetTable.Rows.Add(TargetRow)
             Else

@@ -365,7 +365,7 @@ Public Class DataProvider
     End Function
 
     Public Function GetElementData(DataObject As Dictionary(Of Integer, Object), ObjectType As Integer, ObjectId As Integer) As Dictionary(Of Integer, Object)
-        Return GetElementData(DataObject, ObjectType, ObjectId)
+        Return _data.GetElementData(DataObject, ObjectType, ObjectId)
 
     End Function
 

@@ -26,7 +26,7 @@ Public Module _data
     Friend names As Generic.Dictionary(Of Integer, String)
 
     Friend Function GetPrincipalFromToken(token As String) As ClaimsPrincipal
-        Const SECRET_KEY As String = "YOUR_JWT_SIGNING_SECRET"
+        Dim SECRET_KEY As String = New _login.JwtSettings().key
         Dim validationResult As SecurityToken = Nothing
         Try
             Dim tokenValidationParameters As TokenValidationParameters = New TokenValidationParameters With {
