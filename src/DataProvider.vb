@@ -8,7 +8,7 @@ Public Class DataProvider
     Public Function IsServerAlive() As Boolean Implements IDataProvider.IsServerAlive
         ' Any exception, including a missing connection, reports the server as not alive.
         Try
-            Return _data.RedisDb.Ping()
+            Return _data.RedisDb.Ping() >= TimeSpan.Zero
         Catch ex As Exception
             Return False
         End Try
@@ -116,7 +116,7 @@ Public Class DataProvider
                     If _data.cds(User.License).Tables.Contains(t(0)) Then
                         _data.cds(User.License).Tables(t(0)).Merge(FoxTable("Select * from [" & t(0) & "]"))
                     Else
-                        _data.cds(User.License).Tables.Add(FoxTable("Select * from [" & t(0) & "]"))
+                        _data.cds(User.License).Tables.Add(t(0)).Merge(FoxTable("Select * from [" & t(0) & "]"))
                     End If
 
                 Next
