@@ -14,7 +14,7 @@ Friend Module Services
         If _user Is Nothing Then
             Dim token As String = Provider.Login(New Objects.LicenseDto With {
                 .Guid = "tests",
-                .License = New Objects.License With {.Server = Server, .DataBase = "Payroll", .Guid = "TESTS",
+                .License = New Objects.License With {.Server = Server, .DataBase = "Payroll", .Guid = If(Environment.GetEnvironmentVariable("TEST_LICENSE"), "TESTS"),
                     .Password = If(Environment.GetEnvironmentVariable("SQLSTANDIN_PASSWORD"), "Stand1n-Pass")}})
             _user = Provider.User(New Objects.UserDto With {.Token = token, .Language = English})
             Provider.GetDB(_user)
