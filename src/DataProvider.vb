@@ -330,7 +330,7 @@ Public Class DataProvider
 
 
     Public Function AddressList(objectid As Integer, Persons As List(Of Objects.Person)) As List(Of Objects.Person) Implements IDataProvider.AddressList
-        Return _address.GetCards(objectid, Persons)
+        Return _address.GetCards(New Objects.PersonDto With {.personid = objectid, .Personinfo = 16 Or 32 Or 64}, Persons)
 
     End Function
     Public Function Settings_Defaults(name As String, group As String, item As String) As String Implements IDataProvider.Settings_Defaults
