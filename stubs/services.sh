@@ -1,7 +1,9 @@
 #!/usr/bin/env bash
 # Starts the services this project's example and tests need, each unless it already runs:
 #   redis on 127.0.0.1:5002 (Debian's redis-server, installed when missing, no persistence);
-#   the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1:1433, seeded from stubs/SqlServer/seed.
+#   a Kerberos realm EXAMPLE (krb5-kdc on 127.0.0.1:88) and a ticket, and dbserver.example in /etc/hosts;
+#   the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1:1433, seeded from stubs/SqlServer/seed,
+#   with the SQL Server Browser for instance PAYROLL on UDP 1434 when that port is free.
 # Usage: stubs/services.sh [--restart]
 #   --restart  stop a running stand-in and start it again, so its catalogs are seeded afresh.
 # Environment: SQLSTANDIN_PASSWORD, the sa password (default Stand1n-Pass);
@@ -64,6 +66,41 @@ if ! listening $redis_port; then
   redis-server --bind 127.0.0.1 --port $redis_port --daemonize yes --save '' --appendonly no \
     --dir /tmp --logfile "$redis_log" --pidfile /tmp/redis-$redis_port.pid
 fi
+
+# Integrated security for the bitmap job (server dbserver.example\PAYROLL): a hosts entry for
+# dbserver.example, a local Kerberos realm on Debian's krb5-kdc (127.0.0.1:88) with the instance's
+# service principal in /etc/krb5.keytab (where the stand-in's GSSAPI finds it; MIT lowercases the
+# host part, instance included), and a client ticket for this user from kinit.
+realm=EXAMPLE
+spn=MSSQLSvc/dbserver.example:payroll
+client="$(id -un)"
+grep -q '[[:space:]]dbserver\.example$' /etc/hosts || echo '127.0.0.1 dbserver.example' | as_root tee -a /etc/hosts >/dev/null
+if ! command -v krb5kdc >/dev/null || ! command -v kadmin.local >/dev/null || ! command -v kinit >/dev/null; then
+  echo "services.sh: installing krb5-kdc, krb5-admin-server, krb5-user"
+  as_root apt-get update -qq
+  as_root env DEBIAN_FRONTEND=noninteractive apt-get install -y -qq krb5-kdc krb5-admin-server krb5-user >/dev/null
+fi
+if ! grep -q "default_realm = $realm\$" /etc/krb5.conf 2>/dev/null; then
+  printf '[libdefaults]\n\tdefault_realm = %s\n\tdns_lookup_kdc = false\n\tdns_canonicalize_hostname = false\n\trdns = false\n[realms]\n\t%s = {\n\t\tkdc = 127.0.0.1:88\n\t}\n[domain_realm]\n\tdbserver.example = %s\n' \
+    "$realm" "$realm" "$realm" | as_root tee /etc/krb5.conf >/dev/null
+fi
+if ! grep -q "^\s*$realm = {" /etc/krb5kdc/kdc.conf 2>/dev/null; then
+  printf '[kdcdefaults]\n\tkdc_ports = 88\n\tkdc_tcp_ports = 88\n[realms]\n\t%s = {\n\t\tdatabase_name = /var/lib/krb5kdc/principal\n\t\tkey_stash_file = /etc/krb5kdc/stash\n\t}\n' \
+    "$realm" | as_root tee /etc/krb5kdc/kdc.conf >/dev/null
+fi
+if [ ! -f /var/lib/krb5kdc/principal ]; then
+  as_root kdb5_util -r $realm create -s -P "$(head -c 24 /dev/urandom | base64)" >/dev/null
+fi
+listening 88 || as_root krb5kdc -P /tmp/krb5kdc.pid
+for principal in "$spn" "$client"; do
+  if ! as_root kadmin.local -q "getprinc $principal" 2>/dev/null | grep -q '^Principal:'; then
+    as_root kadmin.local -q "addprinc -randkey -clearpolicy $principal" >/dev/null
+    keytab=/etc/krb5.keytab; [ "$principal" = "$client" ] && keytab=/etc/krb5kdc/client.keytab
+    as_root kadmin.local -q "ktadd -k $keytab $principal" >/dev/null
+  fi
+done
+wait_for 88 "the Kerberos KDC" /var/log/syslog
+klist -s || kinit -k -t /etc/krb5kdc/client.keytab "$client"
 
 # SQL Server stand-in
 if [ $restart -eq 1 ]; then stop_standin; fi

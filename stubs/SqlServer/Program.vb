@@ -4,6 +4,8 @@
 ' translated T-SQL to SQLite (Microsoft.Data.Sqlite); every answer comes from SQLite.
 ' Each catalog is an in-memory SQLite database created at start from seed/<Catalog>/*.sql
 ' (SQLite dialect, run in ordinal file-name order), so every start begins with fresh data.
+' It also takes integrated security (Kerberos, Integrated.vb) and answers the SQL Server Browser
+' for instance PAYROLL (Browser.vb).
 '
 ' Usage: SqlServer [--port 1433] [--password P] [--seed DIR] [--verbose]
 
@@ -56,6 +58,7 @@ Module Program
             Return 1
         End Try
         Console.WriteLine($"SqlServer stand-in listening on 127.0.0.1:{port}; catalogs: {String.Join(", ", Catalogs.Keys)}")
+        Browser.Start(port)
         Dim spid = 50
         Do
             Dim client = listener.AcceptTcpClient()

@@ -79,8 +79,11 @@ Class Session
             pwd(i) = CByte(((b << 4) Or (b >> 4)) And &HFF)
         Next
         If database = "" Then database = "master"
+        ' Integrated security (fIntSecurity, bit 7 of OptionFlags2): the SSPI token at ibSSPI/cbSSPI.
+        Dim principal = If((msg(25) And &H80) = 0, Nothing, Integrated.Accept(msg.AsSpan(BitConverter.ToUInt16(msg, 78), BitConverter.ToUInt16(msg, 80)).ToArray()))
+        If principal IsNot Nothing Then user = principal
         Dim t As New Tokens()
-        If Not user.Equals("sa", StringComparison.OrdinalIgnoreCase) OrElse Encoding.Unicode.GetString(pwd) <> Password Then
+        If principal Is Nothing AndAlso (Not user.Equals("sa", StringComparison.OrdinalIgnoreCase) OrElse Encoding.Unicode.GetString(pwd) <> Password) Then
             Log($"spid {spid}: login failed for '{user}'")
             t.Message(18456, 1, 14, $"Login failed for user '{user}'.")
         ElseIf Not Catalogs.TryGetValue(database, db) Then
@@ -108,7 +111,7 @@ Class Session
         t.Done(&HFD, 0, 0, 0)
         Reply(t)
         packetSize = size
-        Log($"spid {spid}: logged in to {catalog}")
+        Log($"spid {spid}: {user} logged in to {catalog}")
         Return True
     End Function
 
