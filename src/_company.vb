@@ -22,7 +22,7 @@ Public Class _company
             
             ' Chains three left joins for address, settings and rates. A missing part becomes
             ' Nothing, and several matches for any part repeat that company's row.
-            Dim rln = _data.ds.Tables("Relation").Select("object=" & _data._structure.Structure.identity & " and field=" & _data._structure.field.Identif.company & If(objectid > 0, " and value=" & objectid, Nothing)).Join( _
+            Dim rln = _data.ds.Tables("Relation").Select("object=" & _data._structure.Structure.identity & " and field=" & _data._structure.cluster.Identity.company & If(objectid > 0, " and value=" & objectid, Nothing)).Join( _
                 _data.ds.Tables("ShortText").Select("Field=" & _data._structure.field.identif.name), Function(r) r.Item("value"), Function(s) s.Item("object"), Function(r, s) New With {.r = r, .s = s}).GroupJoin( _
                 _data.ds.Tables("Xml").Select("field = " & _data._structure.field.identif.address), Function(a) a.r.Item("value"), Function(adr) adr.Item("object"), Function(a, ga) New With {Key .a = a, Key .ga = ga}).SelectMany(Function(m) m.ga.DefaultIfEmpty(), Function(cre, gad) New With {Key .a = cre, Key .gad = gad}).GroupJoin( _
                 _data.ds.Tables("Xml").Select("field = " & _data._structure.setup.settings), Function(a) a.a.a.r.Item("value"), Function(stg) stg.Item("object"), Function(a, gs) New With {Key .a = a, Key .gs = gs}).SelectMany(Function(m) m.gs.DefaultIfEmpty(), Function(crg, gsd) New With {Key .a = crg, Key .gsd = gsd}).GroupJoin( _
