@@ -38,13 +38,13 @@ Public Class _branding
                 Dim levelnumber As Integer
                 For Each item In Files
                     ' The prefix length is taken from the first file only. It counts the path
-                    ' segments before the file table's own segment, so "a\b\GraphicDesign\x"
-                    ' gives 2.
+                    ' segments up to and including the file table's own, so "a\b\GraphicDesign\x"
+                    ' gives 3.
                     If maxlengthdiff = 0 Then
                         Dim Fullpath() As String = item.Path.Split("\")
                         For Each pi In Fullpath
-                            If pi = Filestable Then Exit For
                             maxlengthdiff += 1
+                            If pi = Filestable Then Exit For
                         Next
                     End If
                 Next

@@ -27,7 +27,7 @@ Module SqlRunner
             If IsKeyword(stmt(0), "SET") Then ApplySet(stmt, s) : Continue For
             ' While FMTONLY is on, only queries run, and they send their column metadata alone.
             If s.FmtOnly AndAlso Not IsKeyword(stmt(0), "SELECT") AndAlso Not IsKeyword(stmt(0), "WITH") Then Continue For
-            Dim text = Translate(stmt)
+            Dim text = FileTableSql(Translate(stmt), db)
             Try
                 Using cmd As New SqliteCommand(text, db)
                     For Each p In If(params, New List(Of (Name As String, Value As Object)))
