@@ -335,6 +335,7 @@ Namespace Global.Objects
     Public Class ViewControl
         Public Property id As Integer
         Public Property Name As String
+        Public Property Panel As String
     End Class
 
     Public Class Artwork

@@ -12,7 +12,7 @@ Public Class _menu
 
                 Dim gm As Object = _data.FullData(CntxtMenuId, 11, True)
 
-                If gm IsNot Nothing Then
+                If gm IsNot Nothing AndAlso gm.Count > 0 Then
                     Return Domenu(gm)
                 Else
                     Return New Generic.Dictionary(Of String, Object)

@@ -232,9 +232,14 @@ Public Class _sidebar
 
         Dim viewcontrol As New List(Of Objects.ViewControl)
 
-        For Each item In viewdata.values
-            If ll.Contains(item.key) Then
-            End If
+        For Each fields In viewdata.values
+            For Each item In fields
+                If ll.ContainsKey(item.key) Then
+                    For Each panel In item.value
+                        viewcontrol.Add(New Objects.ViewControl With {.id = panel.key, .Name = panel.value(_data._structure.field.identif.name), .Panel = ll(item.key)})
+                    Next
+                End If
+            Next
         Next
 
         Return viewcontrol
