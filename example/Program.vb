@@ -56,7 +56,8 @@ Module Program
         Dim values = method.GetParameters.Select(Function(p, n) If(n < callArgs.Count, FromJson(callArgs(n), p.ParameterType), p.DefaultValue)).ToArray
         Dim result = method.Invoke(target, values)
         Console.WriteLine(JsonSerializer.Serialize(Plain(result), New JsonSerializerOptions With {
-            .WriteIndented = True, .ReferenceHandler = ReferenceHandler.IgnoreCycles}))
+            .WriteIndented = True, .ReferenceHandler = ReferenceHandler.IgnoreCycles,
+            .Encoder = System.Text.Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping}))
         Return 0
     End Function
 
