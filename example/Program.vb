@@ -63,7 +63,19 @@ Module Program
     ''' <summary>A JSON argument as the parameter's type; an Object parameter gets plain values and ExpandoObjects.</summary>
     Function FromJson(text As String, type As Type) As Object
         If type Is GetType(Object) Then Return Dynamic(JsonDocument.Parse(text).RootElement)
-        Return JsonSerializer.Deserialize(text, type, New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
+        Return Unwrap(JsonSerializer.Deserialize(text, type, New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True}))
+    End Function
+
+    ''' <summary>An Object property of a DTO (SaveDto.Value) gets a plain value too, not a JsonElement.</summary>
+    Function Unwrap(value As Object) As Object
+        If TypeOf value Is IList Then
+            For Each item In CType(value, IList) : Unwrap(item) : Next
+        ElseIf value IsNot Nothing AndAlso value.GetType.Namespace = "Objects" Then
+            For Each p In value.GetType.GetProperties.Where(Function(q) q.PropertyType Is GetType(Object))
+                If TypeOf p.GetValue(value) Is JsonElement Then p.SetValue(value, Dynamic(p.GetValue(value)))
+            Next
+        End If
+        Return value
     End Function
 
     Function Dynamic(e As JsonElement) As Object

@@ -347,7 +347,7 @@ Public Module _data
             row.Table = _object.Name(GetFieldType(row.Field))
         End If
         If Not row.Unique Then
-            Return DataAccess.ReadData("SELECT [Object], [Field], [Value] FROM [Relation] WHERE [Object] = " & CLng(row.Object) & " AND [Field] = " & CLng(row.Field))
+            Return DataAccess.ReadData("SELECT [Object], [Field], [Value] FROM [" & row.Table & "] WHERE [Object] = " & CLng(row.Object) & " AND [Field] = " & CLng(row.Field))
         Else
             Return DataAccess.ReadData("SELECT [Object], [Field], [Value] FROM [Relation] WHERE [Object] = " & CLng(row.Object) & " AND [Field] = " & CLng(row.Field) & " AND [Value] = " & CLng(row.Value))
         End If
@@ -399,6 +399,7 @@ Public Module _data
                             items += ","
                         End If
                         items += "(" & X.Object.ToString & "," & X.field.ToString & ",'" & X.value.ToString.Replace("'", "''") & "')"
+                        Insert.Memory.Value(X.Object, X.Field, X.Value, row.Key)
                     End If
                 End If
             Next
@@ -491,8 +492,9 @@ Public Module _data
                     Memory.Value(newobject, newfield, newvalue, d)
                     UpdateRedis(d)
                 Else
-                    Dim ct As DataRow = ck(0)
-                    ct("value") = newvalue
+                    For Each ct As DataRow In ds.Tables(d).Select("object=" & newobject & " and field=" & newfield)
+                        ds.Tables(d).Rows.Remove(ct)
+                    Next
                     Dim ct2 As String = "UPDATE [" & d & "] Set [Value] = ? WHERE [Object] = " & newobject & " And [Field] = " & newfield
                     DataAccess.WriteDB(ct2, newvalue)
                     Memory.Value(newobject, newfield, newvalue, d)
@@ -547,7 +549,7 @@ Public Module _data
         Shared Sub Delete(objectid As Integer, Optional ask As Boolean = True)
             Dim a As MsgBoxResult = MsgBoxResult.Yes
 
-            If ask Then a = MsgBox("Are you sure you want to delete " & objectid & " - " & _object.SysName(objectid), MsgBoxStyle.YesNo)
+            If ask Then a = MsgBox("Are you sure you want to delete " & objectid & " - " & _object.Name(objectid), MsgBoxStyle.YesNo)
 
             If objectid > 0 Then
                 If a = MsgBoxResult.Yes Then
@@ -573,9 +575,9 @@ Public Module _data
             Fieldid = CLng(Fieldid)
             If Valueid IsNot Nothing Then Valueid = CLng(Valueid)
             Dim rows() As DataRow = ds.Tables("Relation").Select("Object=" & Objectid & " and  Field=" & Fieldid & If(Valueid Is Nothing, "", " and value=" & Valueid))
-            If rows.Count > 0 Then
-                ds.Tables("Relation").Rows.Remove(rows(0))
-            End If
+            For Each row In rows
+                ds.Tables("Relation").Rows.Remove(row)
+            Next
             Dim strSQL As Object = "DELETE FROM Relation WHERE (((Relation.Object)=" & Objectid & ")" & " AND ((Relation.Field)=" & Fieldid & ") " & (If(Valueid Is Nothing, ")", "AND ((Relation.Value)=" & Valueid & "))"))
             DataAccess.WriteDB(strSQL, User.License)
         End Sub
