@@ -79,7 +79,7 @@ Public Class _attendance
 
         End Try
 
-        Return Nothing
+        Return lstpunches
     End Function
     Public Shared Function Calculate(info As Objects.PaySlipDto)
         _flatabsence = New List(Of Date)

@@ -52,7 +52,8 @@ Public Class _payroll
         empinfo.Membership = New ItemDto
         Dim employees As List(Of Employee) = _employee.GetAll(empinfo)
 
-        payroll = New Payroll() With {.PaySlips = New List(Of PaySlip)}
+        If IsNothing(payroll) Then payroll = New Payroll()
+        payroll.PaySlips = New List(Of PaySlip)
         Dim paySlip = New PaySlipDto
         ' Rest days are loaded once for the whole period.
         paySlip.RestDays = _event.GetFlat(0, info.Period)

@@ -56,7 +56,7 @@ Public Class _payslip
 						earningsHelper.Base = Convert.ToInt32(.Earnings.Where(Function(x) x.id = Allowance.Base).Select(Function(x) x.Amount).FirstOrDefault())
 						earningsHelper.Value = Allowance.Value
 						earningsHelper.Name = Allowance.Name
-						earningsHelper.Amount = Allowance.Amount
+						earningsHelper.Amount = If(Allowance.Base > 0, Math.Round(earningsHelper.Base * Allowance.Value, 2), Allowance.Amount)
 						.Earnings.Add(earningsHelper)
 					Next
 				End If
