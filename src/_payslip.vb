@@ -33,9 +33,8 @@ Public Class _payslip
 					Dim ws = _settings.GetSetting("WorkShedule", "Office", "Standard", o.DateStart)
 					Dim days() As Integer = {64, 1, 2, 4, 8, 16, 32}
 					For Each t In ws.values
-						' A nonzero bitwise result counts as True and skips that schedule entry.
-						' Every other entry writes the same amount.
-						If (days(_data.GetValue(o.DateStart.DayOfWeek)) And t) Then Continue For
+						' A working day of the schedule is paid at the working-day rate; other days keep rate 2.
+						If (days(o.DateStart.DayOfWeek) And t) Then tempObject.Rate = someRate
 						' Worked example: a salary of 1,038,000 / 10380 = 100 per minute; 90
 						' minutes × rate 2 = 18,000.
 						If (Not IsNothing(info.Employee.Contract)) Then tempObject.Amount = Math.Round(((info.Employee.Contract.First().Salary / 10380) * tempObject.Minutes) * tempObject.Rate, 2)
@@ -83,9 +82,9 @@ Public Class _payslip
 				For Each loan In info.Employee.Loan
 					Dim tempObject = New Item With {.id = loan.id}
 					tempObject.Name = $"Loan - {loan.Name}"
-					Dim forDeduction = loan.Repayments.Where(Function(x) x.Date < info.Period.DateStart).Sum(Function(x) x.Amount)
-					' Gives the full Emi once repayments dated before the period reach it.
-					tempObject.Amount = Math.Round(If(forDeduction >= loan.Emi, loan.Emi, If(forDeduction - loan.Emi > 0, loan.Emi, forDeduction - loan.Emi)), 2)
+					Dim forDeduction = loan.Amount - If(IsNothing(loan.Repayments), 0, loan.Repayments.Where(Function(x) x.Date < info.Period.DateStart).Sum(Function(x) x.Amount))
+					' What is still owed at the period's start: the full Emi while that covers it, what is left when less, nothing once repaid.
+					tempObject.Amount = Math.Round(If(forDeduction >= loan.Emi, loan.Emi, If(forDeduction > 0, forDeduction, 0)), 2)
 					.Deductions.Add(tempObject)
 				Next
 			End If

@@ -15,6 +15,11 @@ Public Class PayrollTests
         Return Provider.Payroll(info)
     End Function
 
+    Private Shared Function Slip(employee As Employee) As PaySlip
+        Return _payslip.GetAll(New PaySlipDto With {.Employee = employee, .Period = June(), .WorkSchedule = New List(Of Date),
+            .RestDays = New Dictionary(Of String, Dictionary(Of String, Date))})
+    End Function
+
     <Fact>
     Public Sub PayrollOfJuneHasAPaySlipPerEmployeeInForce()
         Dim payroll = Run(New PayrollDto)
@@ -74,16 +79,32 @@ Public Class PayrollTests
     <Fact>
     Public Sub PaySlipDeductsTheLoanEmiAndMembershipsCoveringThePeriod()
         Dim employee As New Employee With {.id = 1, .Contract = New List(Of Contract) From {New Contract With {.Salary = 1000000}},
-            .Loan = New List(Of Loan) From {New Loan With {.id = 2, .Emi = 50000, .Repayments = New List(Of Payment) From {
+            .Loan = New List(Of Loan) From {New Loan With {.id = 2, .Amount = 300000, .Tenure = 6, .Emi = 50000, .Repayments = New List(Of Payment) From {
                 New Payment With {.Date = #5/15/2024#, .Amount = 60000}}}},
             .Membership = New List(Of Item) From {
                 New Item With {.id = 3, .Base = 5142, .Value = 0.02D, .Amount = 0.02D, .DateStart = #1/1/2024#, .DateEnd = #12/31/2024#},
                 New Item With {.id = 4, .Base = 13402, .Value = 10000, .Amount = 10000, .DateStart = #1/1/2024#, .DateEnd = #6/30/2024#},
                 New Item With {.id = 5, .Base = 5142, .Value = 0.5D, .DateStart = #6/10/2024#, .DateEnd = #12/31/2024#}}}
-        Dim slip = _payslip.GetAll(New PaySlipDto With {.Employee = employee, .Period = June(), .WorkSchedule = New List(Of Date),
-            .RestDays = New Dictionary(Of String, Dictionary(Of String, Date))})
-        Assert.Equal({2, 3, 4}, slip.Deductions.Select(Function(d) d.id))
-        Assert.Equal({50000D, 20000D, 10000D}, slip.Deductions.Select(Function(d) d.Amount))
-        Assert.Equal(920000D, slip.NetPay)
+        Dim result = Slip(employee)
+        Assert.Equal({2, 3, 4}, result.Deductions.Select(Function(d) d.id))
+        Assert.Equal({50000D, 20000D, 10000D}, result.Deductions.Select(Function(d) d.Amount))
+        Assert.Equal(920000D, result.NetPay)
+    End Sub
+
+    <Fact>
+    Public Sub LoanDeductsTheEmiWhatIsLeftOrNothingOfWhatIsOwedAtThePeriodStart()
+        Dim paid = Function(amount As Decimal) New List(Of Payment) From {New Payment With {.Date = #5/15/2024#, .Amount = amount}, New Payment With {.Date = #6/15/2024#, .Amount = 50000}}
+        Dim loans = {Nothing, paid(250000), paid(300000)}.Select(Function(r, i) New Loan With {.id = i, .Amount = 300000, .Tenure = 3, .Emi = 100000, .Repayments = r})
+        Dim result = Slip(New Employee With {.id = 1, .Loan = loans.ToList})
+        Assert.Equal({100000D, 50000D, 0D}, result.Deductions.Select(Function(d) d.Amount))
+    End Sub
+
+    <Fact>
+    Public Sub OvertimeOnAWorkingDayIsPaidAtTheWorkingDayRateAndOnARestDayAtTwo()
+        SignIn()
+        Dim result = Slip(New Employee With {.id = 1, .Contract = New List(Of Contract) From {New Contract With {.Salary = 1038000}},
+            .Overtime = New List(Of Arrears) From {New Arrears With {.DateStart = #6/12/2024 6:00:00 PM#, .DateEnd = #6/12/2024 8:00:00 PM#},
+                New Arrears With {.DateStart = #6/23/2024 9:00:00 AM#, .DateEnd = #6/23/2024 12:00:00 PM#}}})
+        Assert.Equal({18000D, 36000D}, result.Earnings(1).Overtime.Select(Function(o) o.Amount))
     End Sub
 End Class
