@@ -67,18 +67,18 @@ Public Class _address
                     'card information
                     If (info.Personinfo And 16) Then
                         For Each adr In add.Where(Function(x As XElement) x.Attribute("type").Value = "Personal").Elements
-                            If Not IsNothing(adr.Element("Card")) Then
+                            For Each ite In adr.Elements("Card")
                                 ' Each card gets its own fresh item list, so items from
                                 ' different cards never mix.
                                 cardlist = New List(Of CardItem)
                                 ' Every card of the person goes into this one list. Cards
                                 ' added later still appear in p.Card.
                                 p.Card = cards
-                                cards.Add(New Card With {.id = p.id, .Date = adr.Element("Card").Attribute("date").Value, .Items = cardlist})
-                                For Each it In adr.Element("Card").Elements
+                                cards.Add(New Card With {.id = p.id, .Date = ite.Attribute("date").Value, .Items = cardlist})
+                                For Each it In ite.Elements
                                     cardlist.Add(New CardItem With {.id = it.Attribute("id"), .Item = it.Name.LocalName, .Value = it.Attribute("Value")})
                                 Next
-                            End If
+                            Next
                         Next
                     End If
                     'contact information

@@ -25,7 +25,8 @@ Public Class PersonTests
     Public Sub PersoninfoBitsReadCardsEmergencyContactsAndReferences()
         SignIn()
         Dim cards = Provider.Persons(Info(20001, 16)).Single
-        Assert.Equal({"Street", "City"}, cards.Card.Single.Items.Select(Function(i) i.Item))
+        Assert.Equal({#1/15/2023#, #6/1/2024#}, cards.Card.Select(Function(c) c.Date))
+        Assert.Equal({"Street:1 Old Road", "City:Leeds", "Street:9 New Street", "City:York"}, cards.Card.SelectMany(Function(c) c.Items).Select(Function(i) i.Item & ":" & i.Value))
         Assert.Null(cards.Contact)
         Dim contacts = Provider.Persons(Info(20001, 32)).Single
         Assert.Null(contacts.Card)
