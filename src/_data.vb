@@ -431,7 +431,7 @@ Public Module _data
                     DataAccess.WriteDB("UPDATE [" & tbl(0) & "] SET [" & tbl(0) & "].[value] = " & newId & " WHERE ((([" & tbl(0) & "].value)=" & oldId & "));", User.License)
                 End If
 
-                If tbl(0) = "Integer" Then DataAccess.WriteDB("UPDATE [" & tbl(0) & "]  SET [" & tbl(0) & "].field=" & newId & " WHERE ((([" & tbl(0) & "].value)=" & oldId & "));", User.License)
+                If tbl(0) = "Integer" Then DataAccess.WriteDB("UPDATE [" & tbl(0) & "]  SET [" & tbl(0) & "].value=" & newId & " WHERE ((([" & tbl(0) & "].value)=" & oldId & "));", User.License)
             Next
         End Sub
     End Class

@@ -95,8 +95,8 @@ Public Class WriteTests
 
     <Fact>
     Public Sub ChangeidMovesTheRowsAndRefusesAnIdARelationPointsTo()
-        Dim id = NewId()
-        Provider.Save(New List(Of Objects.SaveDto) From {Dto(id, 101, $"Moved {id}")})
+        Dim id = NewId(), refersId = NewId()
+        Provider.Save(New List(Of Objects.SaveDto) From {Dto(id, 101, $"Moved {id}"), Dto(refersId, 5182, id)})
         Dim movedId = CInt(_data.Insert.NewObject())
         ' Acme Ltd (100020) is the value of a company relation.
         Assert.False(Provider.Changeid(id, 100020))
@@ -105,7 +105,10 @@ Public Class WriteTests
         Assert.Empty(Rows("ShortText", id))
         Assert.Equal($"Moved {id}", Provider.GetName(movedId))
         Assert.Contains(movedId, Rows("Relation", Owner, 5164))
+        ' An Integer row that holds the id as its value keeps its field and takes the new id.
+        Assert.Equal(movedId, CInt(Rows("Integer", refersId, 5182).Single))
         Drop(movedId)
+        Drop(refersId)
     End Sub
 
     <Fact>
