@@ -281,7 +281,7 @@ Public Class Extensions
                     Select Case PivotAction
 
                         Case PivotAction.Count
-                            TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) = 1
+                            TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = 1
                         Case Else
                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = SourceTable.DefaultView(i)(PivotValueColumn)
                     End Select
@@ -291,19 +291,19 @@ Public Class Extensions
                     Select Case PivotAction
 
                         Case PivotAction.Count
-                            TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) = _
-                              TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) + 1
+                            TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = _
+                              TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) + 1
 
                         Case PivotAction.Max
                             If SourceTable.DefaultView(i)(PivotValueColumn) > _
-                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) Then _
-                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) = _
+                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) Then _
+                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = _
                              SourceTable.DefaultView(i)(PivotValueColumn)
 
                         Case PivotAction.Min
                             If SourceTable.DefaultView(i)(PivotValueColumn) < _
-                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) Then _
-                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn)) = _
+                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) Then _
+                             TargetRow(SourceTable.DefaultView(i)(PivotNameColumn).ToString) = _
                              SourceTable.DefaultView(i)(PivotValueColumn)
 
                         Case PivotAction.Sum

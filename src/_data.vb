@@ -315,7 +315,7 @@ Public Module _data
                     If TypeOf z Is IDictionary Then
                         For Each y In z.values
                             If TypeOf y Is IDictionary Then
-                                a = GetElementData(y, ObjectType, ObjectId)
+                                If a.Count = 0 Then a = GetElementData(y, ObjectType, ObjectId)
                             End If
                         Next
                     End If

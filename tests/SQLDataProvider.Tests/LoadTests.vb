@@ -75,4 +75,14 @@ Public Class LoadTests
         Assert.Equal("-", Provider.GetName(99999))
     End Sub
 
+    <Fact>
+    Public Sub GetElementDataKeepsAHitThatANestedObjectAfterItDoesNotHold()
+        SignIn()
+        ' An object with a role (field.identif.company) and after it a person (field.identif.address).
+        Dim data As New Dictionary(Of Integer, Object) From {{1, New Dictionary(Of Integer, Object) From {
+            {5163, Provider.FullData(100040)}, {5162, Provider.FullData(20001)}}}}
+        Dim modules = Provider.GetElementData(data, 5161, 10001)
+        Assert.Equal(New Integer() {100041, 100042}, CType(modules, IDictionary).Keys.Cast(Of Integer).ToArray)
+    End Sub
+
 End Class

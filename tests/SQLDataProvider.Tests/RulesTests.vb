@@ -76,12 +76,13 @@ Public Class RulesTests
         source.Columns.Add("object", GetType(Integer))
         source.Columns.Add("field", GetType(Integer))
         source.Columns.Add("value", GetType(Integer))
-        For Each row In {({1, 1, 10}), ({1, 2, 20}), ({2, 1, 5}), ({1, 1, 7})}
+        ' Field ids as pivot names, as the Relation table holds them: not column numbers.
+        For Each row In {({1, 5181, 10}), ({1, 5182, 20}), ({2, 5181, 5}), ({1, 5181, 7})}
             source.Rows.Add(row(0), row(1), row(2))
         Next
         Dim pivot = Extensions.Pivot(source, {}, "object", "field", "value", action, True)
         Dim first = pivot.Rows.Find(1)
-        Assert.Equal(cell, first("1"))
+        Assert.Equal(cell, first("5181"))
         Assert.Equal(total, CInt(first("Sum")))
         Assert.Equal(2, pivot.Rows.Count)
     End Sub
