@@ -11,7 +11,7 @@ Partial Public Class _rates
     Public Shared Sub Upload(ByVal file As String)
         xdoc = XDocument.Load(file)
         Dim data As New List(Of SaveDto)
-        data.Add(New SaveDto With {.Object = 100010, .Field = _data._structure.setup.rates, .Value = xdoc.ToString, .Table = _data._structure.DataType.Xml})
+        data.Add(New SaveDto With {.Object = _data.ds.Tables("Relation").Select("object=100010 and field=" & _data._structure.field.identif.settings)(0)("value"), .Field = _data._structure.field.identif.rate, .Value = xdoc.ToString, .Table = _data._structure.DataType.Xml})
         _data.Save(data)
     End Sub
 

@@ -4,11 +4,11 @@ Partial Public Class _settings
     Private Shared xdoc As New XDocument
 
     Public Shared Sub Upload(ByVal file As String)
-        _xml.Upload(100010, _data._structure.setup.settings, file)
+        _xml.Upload(_data.ds.Tables("Relation").Select("object=100010 and field=" & _data._structure.field.identif.settings)(0)("value"), _data._structure.field.identif.setup, file)
     End Sub
 
     Public Shared Function GetAllSettings(ByVal id As String, ByVal name As String, ByVal group As String, ByVal dt As Date) As Object
-        Return GetSetting(id, name, group, dt).ToString
+        Return System.Text.Json.JsonSerializer.Serialize(GetSetting(id, name, group, dt))
     End Function
     Public Shared Function GetDBSettings(ByVal objectid As Integer)
         Dim _relates As DataRow() = _data.ds.Tables("Relation").Select("object=" & objectid & " and field=" & _data._structure.field.identif.settings)

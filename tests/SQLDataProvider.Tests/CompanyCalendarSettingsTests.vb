@@ -50,26 +50,29 @@ Public Class CompanyCalendarSettingsTests
     End Sub
 
     <Fact>
-    Public Sub SettingsDefaultsReadTheSettingsObject()
+    Public Sub SettingsDefaultsUploadsTheSettingsFileAndReadsIt()
         SignIn()
-        Dim file = "D:\AlviVio\Settings.xml"
-        IO.File.WriteAllText(file, "<Settings><Defaults><Currency>TZS</Currency></Defaults></Settings>")
+        Dim file = "D:\AlviVio\Settings.xml", stamp = Guid.NewGuid.ToString
+        Dim settings = XElement.Parse(_settings.GetDBSettings(100010))
+        settings.Element("Defaults").SetElementValue("Stamp", stamp)
+        settings.Save(file)
         Try
-            Assert.Equal("8", Provider.Settings_Defaults("Settings", "Defaults", "HoursPerDay"))
+            ' As in a new run, where nothing is parsed yet and GetDefaults uploads the file first.
+            GetType(_settings).GetField("xdoc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New XDocument)
+            Assert.Equal(stamp, Provider.Settings_Defaults("Settings", "Defaults", "Stamp"))
         Finally
             IO.File.Delete(file)
         End Try
     End Sub
 
     <Theory>
-    <InlineData("Office", "Standard", "2019-12-31", "")>
-    <InlineData("Office", "Standard", "2024-06-30", "08:00=31,17:00=31")>
-    <InlineData("Office", "Standard", "2024-07-01", "08:00=63,13:00=32,17:00=31")>
-    <InlineData("Depot", "Shift", "1900-01-01", "06:00=63,14:00=63")>
+    <InlineData("Office", "Standard", "2019-12-31", "{}")>
+    <InlineData("Office", "Standard", "2024-06-30", "{""08:00"":31,""17:00"":31}")>
+    <InlineData("Office", "Standard", "2024-07-01", "{""08:00"":63,""13:00"":32,""17:00"":31}")>
+    <InlineData("Depot", "Shift", "1900-01-01", "{""06:00"":63,""14:00"":63}")>
     Public Sub TheLastSetOnOrBeforeTheDateIsInForce(name As String, group As String, dt As Date, expected As String)
         SignIn()
-        Dim setting As Dictionary(Of String, Integer) = _settings.GetSetting("WorkShedule", name, group, dt)
-        Assert.Equal(expected, String.Join(",", setting.Select(Function(s) s.Key & "=" & s.Value)))
+        Assert.Equal(expected, CStr(_settings.GetAllSettings("WorkShedule", name, group, dt)))
     End Sub
 
     <Fact>
@@ -97,5 +100,22 @@ Public Class CompanyCalendarSettingsTests
         Assert.Equal(0.05D, _rates.GetRate(0, "PSSSF", #6/30/2024#)("Employee")("Basic Salary"))
         Assert.Equal(1.5, CDbl(_rates.GetRate(0, "Overtime", #6/30/2024#, "Workingday")))
         Assert.Contains("value=""0.09""", _rates.GetAllRates("SalaryTax", #6/30/2021#))
+    End Sub
+
+    <Fact>
+    Public Sub RatesUploadWritesWhereTheNextRunReads()
+        SignIn()
+        Dim seeded As String = _rates.GetDBRates(100010), file = IO.Path.GetTempFileName()
+        Dim rates = XElement.Parse(seeded)
+        rates.Element("Overtime").Descendants("Range").First.SetAttributeValue("value", "1.75")
+        rates.Save(file)
+        Try
+            _rates.Upload(file)
+            Assert.Equal("1.75", XElement.Parse(_rates.GetDBRates(100010)).Element("Overtime").Descendants("Range").First.Attribute("value").Value)
+        Finally
+            IO.File.WriteAllText(file, seeded)
+            _rates.Upload(file)
+            IO.File.Delete(file)
+        End Try
     End Sub
 End Class

@@ -71,8 +71,8 @@ Public Class WriteTests
         Dim id = NewId()
         Dim file = IO.Path.GetTempFileName()
         IO.File.WriteAllText(file, $"<AddressList><Person>{id}</Person></AddressList>")
-        ' The Upload calls of _settings, _rates and _company write to fixed objects: restored below.
-        Dim fixed = {(100010, 43), (100010, 44), (101300, 5162)}
+        ' The Upload calls of _settings, _rates (into settings object 50000) and _company write to fixed objects: restored below.
+        Dim fixed = {(50000, 5170), (50000, 5166), (101300, 5162)}
         Dim before = fixed.Select(Function(x) Rows("Xml", x.Item1, x.Item2).SingleOrDefault).ToArray
         Provider.UploadXml(id, 5166, file)
         _address.Upload(file, id)
