@@ -45,7 +45,7 @@ Public Class DataProvider
         _data._structure = _system.MyStructure
         ' Reads the ids in _data._structure.element and .Field, so this must run after _structure
         ' is set to the system structure above.
-        Dim right = _data.dss.Tables("Relation").Select("object<" & _data._structure.element.cluster & " and field=" & _data._structure.element.Group & " or field=" & _data._structure.element.child)
+        Dim right = _data.dss.Tables("Relation").Select("object<" & _data._structure.element.cluster & " and (field=" & _data._structure.element.Group & " or field=" & _data._structure.element.child & ")")
         Dim left = _data.dss.Tables("ShortText").Select(" field=" & _data._structure.Field.Name)
 
         Dim myJoin = From r In right Join i In left On r("object") Equals i("object")

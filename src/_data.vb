@@ -34,7 +34,8 @@ Public Module _data
                 .ValidateIssuer = False,
                 .ValidateIssuerSigningKey = True,
                 .IssuerSigningKey = New SymmetricSecurityKey(Text.Encoding.UTF8.GetBytes(SECRET_KEY)),
-                .ValidateLifetime = False
+                .TokenDecryptionKey = New SymmetricSecurityKey(Text.Encoding.UTF8.GetBytes(New _login.JwtSettings().EncryptionKey)),
+                .ValidateLifetime = True
             }
             Dim tokenHandler = New JwtSecurityTokenHandler()
             Dim principal As ClaimsPrincipal = tokenHandler.ValidateToken(token, tokenValidationParameters, validationResult)

@@ -10,6 +10,7 @@ Public Class _login
         Public Property ValidityInMinutes As Integer = 2 ' Token validity period (2 minutes)
         Public Property RefreshTokenValidityInDays As Integer = 7
         Public Property RedisConnection As String = "127.0.0.1:5002"
+        Public Property EncryptionKey As String = "<YOUR-JWT-ENCRYPTION-KEY-HERE32>"
     End Class
     ' Method to generate token
     Public Shared Function Login(licensedto As Objects.LicenseDto) As String
@@ -25,14 +26,16 @@ Public Class _login
              New Claim("Guid", licensedto.Guid),
              New Claim("Redis", settings.RedisConnection)
             }
-            ' Create Security Token object
-            Dim securityToken = New JwtSecurityToken(
+            ' Create Security Token object, signed and encrypted, so the claims can't be read from it
+            Dim securityToken = New JwtSecurityTokenHandler().CreateJwtSecurityToken(
                 issuer:=settings.Issuer,
                 audience:=settings.Audience,
-                claims:=claims,
+                subject:=New ClaimsIdentity(claims),
                 notBefore:=DateTime.Now,
                 expires:=DateTime.Now.AddMinutes(settings.ValidityInMinutes),
-                signingCredentials:=New SigningCredentials(New SymmetricSecurityKey(System.Text.Encoding.UTF8.GetBytes(settings.key)), SecurityAlgorithms.HmacSha256)
+                issuedAt:=DateTime.Now,
+                signingCredentials:=New SigningCredentials(New SymmetricSecurityKey(System.Text.Encoding.UTF8.GetBytes(settings.key)), SecurityAlgorithms.HmacSha256),
+                encryptingCredentials:=New EncryptingCredentials(New SymmetricSecurityKey(System.Text.Encoding.UTF8.GetBytes(settings.EncryptionKey)), SecurityAlgorithms.Aes256KW, SecurityAlgorithms.Aes128CbcHmacSha256)
             )
 
             ' Create token

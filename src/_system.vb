@@ -28,15 +28,17 @@ Public Class _system
         Dim ret = New System.Dynamic.ExpandoObject
         Dim obj2 = New System.Dynamic.ExpandoObject
         For Each item In l
+            ' Only the first row for a parent name adds that parent's map, and later rows for
+            ' the same name add to it.
+            If CType(ret, IDictionary(Of String, Object)).ContainsKey(item.Parent.ToString) Then
+                obj2 = CType(ret, IDictionary(Of String, Object))(item.Parent.ToString)
+            Else
+                obj2 = New System.Dynamic.ExpandoObject
+                ret.TryAdd(item.Parent.ToString(), obj2)
+            End If
             ' TryAdd keeps the first id when a child name repeats, and CInt throws if object
             ' is DBNull or not numeric.
             obj2.TryAdd(item.child.ToString(), CInt(item.value))
-            ' Only the first row for a parent name adds that parent, and later rows for the
-            ' same name never replace it.
-            If CType(ret, IDictionary(Of String, Object)).ContainsKey(item.Parent.ToString) Then
-            Else
-                ret.TryAdd(item.Parent.ToString(), obj2)
-            End If
 
         Next
 

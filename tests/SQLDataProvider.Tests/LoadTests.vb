@@ -49,6 +49,13 @@ Public Class LoadTests
         Dim xml = XDocument.Parse(Provider.SyStructure())
         Assert.Equal("5213", xml.Root.Element("MenuElements").Element("CntxtMenuElements").Element("CntxMenuSeparator").Attribute("id").Value)
         Assert.NotNull(xml.Root.Element("SideBarComponents").Element("CntxMenu"))
+        ' The Field object's own Name child is not a row of the structure: it sits above the cluster.
+        Assert.Single(xml.Descendants("Name"))
+        ' The first map gives each parent its own children.
+        Dim first = _system.MyStructure()
+        Assert.Equal(101, CInt(first.Field.Name))
+        Assert.Equal(5300, CInt(first.Element.Cluster))
+        Assert.False(CType(first.Element, IDictionary(Of String, Object)).ContainsKey("Name"))
     End Sub
 
     <Fact>

@@ -11,16 +11,31 @@ Public Class RulesTests
     Public Sub LoginTokenCarriesTheLicenseClaims()
         Dim token As String = New DataProvider().Login(New Objects.LicenseDto With {
             .Guid = "client-1",
-            .License = New Objects.License With {.Server = "127.0.0.1", .DataBase = "Payroll", .Password = "pw", .Guid = "LIC-9"}})
+            .License = New Objects.License With {.Server = "127.0.0.1", .DataBase = "Payroll", .Password = "Pass-of-LIC-9", .Guid = "LIC-9"}})
         Assert.Equal("127.0.0.1", _data.GetClaimValue(token, "Server"))
         Assert.Equal("Payroll", _data.GetClaimValue(token, "DataBase"))
-        Assert.Equal("pw", _data.GetClaimValue(token, "Password"))
+        Assert.Equal("Pass-of-LIC-9", _data.GetClaimValue(token, "Password"))
         Assert.Equal("LIC-9", _data.GetClaimValue(token, "License"))
         Assert.Equal("client-1", _data.GetClaimValue(token, "Guid"))
         Assert.Equal("127.0.0.1:5002", _data.GetClaimValue(token, "Redis"))
         ' A token signed with another key gives no claims.
         Dim forged = token.Substring(0, token.LastIndexOf("."c) + 1) & "AAAA"
         Assert.Null(_data.GetClaimValue(forged, "License"))
+        ' The token is encrypted: none of its parts shows the password or the server.
+        For Each part In token.Split("."c)
+            Dim decoded = System.Text.Encoding.Latin1.GetString(Microsoft.IdentityModel.Tokens.Base64UrlEncoder.DecodeBytes(part))
+            Assert.DoesNotContain("Pass-of-LIC-9", decoded)
+            Assert.DoesNotContain("127.0.0.1", decoded)
+        Next
+        ' A token with the same keys whose lifetime has run out gives no claims.
+        Dim settings As New _login.JwtSettings()
+        Dim handler As New System.IdentityModel.Tokens.Jwt.JwtSecurityTokenHandler()
+        Dim expired = handler.WriteToken(handler.CreateJwtSecurityToken(
+            issuer:=Nothing, audience:=Nothing, subject:=New Security.Claims.ClaimsIdentity({New Security.Claims.Claim("License", "LIC-9")}),
+            notBefore:=Date.UtcNow.AddHours(-2), expires:=Date.UtcNow.AddHours(-1), issuedAt:=Date.UtcNow.AddHours(-2),
+            signingCredentials:=New Microsoft.IdentityModel.Tokens.SigningCredentials(New Microsoft.IdentityModel.Tokens.SymmetricSecurityKey(Text.Encoding.UTF8.GetBytes(settings.key)), "HS256"),
+            encryptingCredentials:=New Microsoft.IdentityModel.Tokens.EncryptingCredentials(New Microsoft.IdentityModel.Tokens.SymmetricSecurityKey(Text.Encoding.UTF8.GetBytes(settings.EncryptionKey)), "A256KW", "A128CBC-HS256")))
+        Assert.Null(_data.GetClaimValue(expired, "License"))
     End Sub
 
     <Theory>
