@@ -140,10 +140,12 @@ Public Class DataProvider
         _data.User = _user
 
 
-        ' The cache is built only while no license at all is loaded; otherwise the current
-        ' _data.ds is returned unchanged.
-        If _data.cds.count = 0 Then
+        ' The cache is built while the user's license is not loaded; otherwise the license's
+        ' cached tables are returned.
+        If IsNothing(_data.User.License) OrElse Not _data.cds.ContainsKey(_data.User.License) Then
             PopulateCache(_data.User)
+        Else
+            PopulateMemory(_data.User)
         End If
 
 
@@ -159,7 +161,7 @@ Public Class DataProvider
             Case "ShortText", "LongText"
                 T1 = Type.GetType("System.String")
             Case "Date"
-                T1 = Type.GetType("System.Date")
+                T1 = Type.GetType("System.DateTime")
             Case "Decimal"
                 T1 = Type.GetType("System.Decimal")
             Case Else
@@ -170,7 +172,6 @@ Public Class DataProvider
         dt.Columns.Add(New DataColumn("field", Type.GetType("System.Int32")))
         dt.Columns.Add(New DataColumn("value", T1))
 
-        Dim dta = Data.CopyToDataTable(dt, LoadOption.PreserveChanges)
         For Each line In Data
             Dim words As String() = line.Split(","c)
             ' Only lines with exactly three comma-separated parts are added. A value that itself
@@ -255,8 +256,8 @@ Public Class DataProvider
     End Function
 
     Public Function SyStructure() As String Implements IDataProvider.SyStructure
-        If Not IsNothing(_data.User.License) Then
-            If Not IsNothing(_data.User) Then
+        If Not IsNothing(_data.User) Then
+            If Not IsNothing(_data.User.License) Then
                 Return _system.AsXml.ToString
             Else
                 Return Nothing

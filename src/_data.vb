@@ -57,12 +57,11 @@ Public Module _data
     End Function
 
     Public Sub DeleteList()
-        Dim reader As StreamReader = New StreamReader("D:\Cydaria\contractsold.csv")
-        While reader.Peek <> -1
-            Edit.Delete(CInt(reader.ReadLine), False)
-        End While
-
-        reader.Close()
+        Using reader As StreamReader = New StreamReader("D:\Cydaria\contractsold.csv")
+            While reader.Peek <> -1
+                Edit.Delete(CInt(reader.ReadLine), False)
+            End While
+        End Using
     End Sub
 
     Public Function ObjectDataTable(objectid As Integer, Optional Extended As Integer = 0)
@@ -440,7 +439,7 @@ Public Module _data
     Public Class Insert
         Shared Function NewObject() As Long
             Dim MaxValue As Object = DataAccess.ReadData("SELECT max(value) FROM [Relation]")
-            If MaxValue < 100000 Then
+            If IsDBNull(MaxValue) OrElse MaxValue < 100000 Then
                 MaxValue = 100000
             End If
             Return (MaxValue + 1)
@@ -448,7 +447,8 @@ Public Module _data
 
         Shared Function iNewObject() As Long
             Dim r() As DataRow = ds.Tables("Relation").Select("value>100000")
-            Dim v = (From row In r Group By key = row("value") Into g = First() Select key).ToArray
+            Dim v = (From row In r Group By key = row("value") Into g = First() Order By key Select key).ToArray
+            If v.Length = 0 Then Return NewObject()
             Dim n As Object = v(0)
             For i As Long = 1 To v.Length - 1
                 If v(i) - n > 1 Then
@@ -457,7 +457,7 @@ Public Module _data
                     n = v(i)
                 End If
             Next
-            Return 0
+            Return n + 1
         End Function
 
         Shared Sub Relation(a As Long, b As Long, c As Long)
@@ -556,6 +556,10 @@ Public Module _data
                 If a = MsgBoxResult.Yes Then
                     Dim _obj = (LinqData(objectid))
                     DeleteFromDB(objectid)
+                    Memory.Delete(objectid)
+                    For Each mytbl As DataTable In ds.Tables
+                        UpdateRedis(mytbl.TableName)
+                    Next
                 End If
             End If
         End Sub

@@ -17,6 +17,13 @@ Public Class LoadTests
         Assert.Equal(GetType(Date), data.Tables("Date").Columns("value").DataType)
         Assert.Equal("Acme Ltd", _data.RedisDb.HashGet(user.License & ":Names", "100020").ToString)
         Assert.True(Provider.IsServerAlive())
+        ' A user of a second license gets that license's tables, and the first user its own again.
+        Dim token As String = Provider.Login(New Objects.LicenseDto With {.Guid = "second", .License = New Objects.License With {
+            .Server = Server, .DataBase = "Payroll", .Password = _data.GetClaimValue(user.Token, "Password"), .Guid = "SECOND"}})
+        Dim second = Provider.GetDB(Provider.User(New Objects.UserDto With {.Token = token, .Language = English}))
+        Assert.NotSame(data, second)
+        Assert.Same(_data.cds("SECOND"), second)
+        Assert.Same(data, Provider.GetDB(user))
     End Sub
 
     <Fact>

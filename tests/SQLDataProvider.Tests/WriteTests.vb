@@ -127,13 +127,35 @@ Public Class WriteTests
         Console.SetIn(New IO.StringReader("yes"))
         _data.Edit.Delete(id)
         Console.SetIn(stdin)
-        ' Delete writes to the database only; Memory.Delete clears memory.
-        Assert.Equal($"Del {id}", Provider.GetName(id))
-        _data.Edit.Memory.Delete(id)
+        ' Delete clears memory and the Redis copy too.
         Assert.Equal("-", Provider.GetName(id))
+        Assert.False(InRedis("ShortText", id, 101))
         Provider.Refresh()
         Assert.Empty(Rows("ShortText", id))
         Assert.DoesNotContain(id, Rows("Relation", Owner, 5164))
+    End Sub
+
+    <Fact>
+    Public Sub NewIdsStartAboveTheSystemIdsAndFollowTheLastOne()
+        Dim user = SignIn(), saved = _data.ds
+        ' A database and a memory whose Relation tables are empty.
+        _data.User = Provider.User(New Objects.UserDto With {.Token = Provider.Login(New Objects.LicenseDto With {.Guid = "empty", .License = New Objects.License With {
+            .Server = Server, .DataBase = "master", .Password = _data.GetClaimValue(user.Token, "Password"), .Guid = "EMPTY"}})})
+        DataAccess.WriteDB("CREATE TABLE [Relation]([Object] int, [Field] int, [Value] int)")
+        _data.ds = New DataSet
+        _data.ds.Tables.Add(saved.Tables("Relation").Clone)
+        Try
+            Assert.Equal(100001L, _data.Insert.NewObject())
+            Assert.Equal(100001L, _data.Insert.iNewObject())
+            ' With no gap, the id after the last one.
+            _data.ds.Tables("Relation").Rows.Add(1, 5164, 100002)
+            _data.ds.Tables("Relation").Rows.Add(1, 5164, 100001)
+            Assert.Equal(100003L, _data.Insert.iNewObject())
+        Finally
+            _data.ds = saved
+            DataAccess.WriteDB("DROP TABLE [Relation]")
+            SignIn()
+        End Try
     End Sub
 
     <Fact>
