@@ -15,6 +15,7 @@ Public Class _address
         ' SingleOrDefault gives Nothing when no row exists and throws when more than one row
         ' matches.
         Dim query = adress.Select(Function(adr) adr("value")).SingleOrDefault
+        If IsNothing(query) Then Return Nothing
         Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(query)
         Dim addresslist As New Dictionary(Of Date, String)
         Dim personaladdress
@@ -27,14 +28,15 @@ Public Class _address
                 Next
             End If
         Next
-        ' Newest date wins. If the person has no Personal card, First throws instead of
-        ' returning Nothing.
-        Dim latest = (From x In addresslist Order By x.Key Descending).First.Value
+        ' Newest date wins. If the person has no Personal card, the address is Nothing.
+        Dim latest = (From x In addresslist Order By x.Key Descending).FirstOrDefault.Value
         Return latest
     End Function
     Shared Function GetAddressItem(Personid As Integer, Item As String)
         ' GetAddress returns the text of a single Card element, so Card is the root here.
-        Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(GetAddress(Personid))
+        Dim address = GetAddress(Personid)
+        If IsNothing(address) Then Return Nothing
+        Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(address)
         Dim select_item = xdoc.Element("Card").Elements(Item).FirstOrDefault
         If Not IsNothing(select_item) Then
             Return xdoc.Element("Card").Elements(Item).FirstOrDefault.Attribute("Value").Value

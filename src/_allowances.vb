@@ -19,7 +19,7 @@ Public Class _allowances
                From g In tg.DefaultIfEmpty() _
                Group Join p In _data.ds.Tables("ShortText") On If(IsNothing(l), Nothing, l("value")) Equals p("object") Into q = Group _
                From c In q.DefaultIfEmpty() _
-               Select New Welfare With {.id = w("object"), .Allowances = New Allowances With {.id = w("value"), .Account = New Identity With {.id = a("value")}, .Name = s("value") & If(IsNothing(c), Nothing, " - " & c("value")), .Value = If(IsNothing(g), 0, dv("value")), .Base = If(IsNothing(g), 0, g("value")), .Amount = If(IsNothing(dv), 0, dv("value"))}}
+               Select New Welfare With {.id = w("object"), .Allowances = New Allowances With {.id = w("value"), .Account = New Identity With {.id = a("value")}, .Name = s("value") & If(IsNothing(c), Nothing, " - " & c("value")), .Value = If(IsNothing(g) OrElse IsNothing(dv), 0, dv("value")), .Base = If(IsNothing(g), 0, g("value")), .Amount = If(IsNothing(dv), 0, dv("value"))}}
            )
        Return model.ToList
    End Function

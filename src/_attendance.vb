@@ -76,7 +76,7 @@ Public Class _attendance
                 Next
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
         Return lstpunches

@@ -3,8 +3,7 @@ Public Class _bitmap
         Try
             Dim mn = New Object()
 
-            Dim sqlConn As System.Data.SqlClient.SqlConnection
-            sqlConn = New System.Data.SqlClient.SqlConnection("Data Source=dbserver.example\PAYROLL; Initial Catalog=tran_Cydaria_Jan2022_Dec2022; Integrated Security=True")
+            Using sqlConn As New System.Data.SqlClient.SqlConnection("Data Source=dbserver.example\PAYROLL; Initial Catalog=tran_Cydaria_Jan2022_Dec2022; Integrated Security=True")
             Dim _sqlQString As String = "select filename,file_data from hrdocuments_tran"
             sqlConn.Open()
 
@@ -32,9 +31,10 @@ Public Class _bitmap
                 Next
                 Return files
             End If
+            End Using
 
         Catch ex As Exception
-
+            Throw
         End Try
         Return Nothing
 

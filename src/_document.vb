@@ -92,7 +92,7 @@ Public Class _document
     End If
 
     '0x01-заголовки
-    If (info.info And &H1) = &H1 Then
+    If Not IsNothing(info) AndAlso (info.info And &H1) = &H1 Then
 
       ' Collection and id filters apply only when greater than zero.
       Dim u_Rows = _data.ds.Tables("Relation").Select("object=" & _data._structure.Structure.Document &

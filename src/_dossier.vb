@@ -29,7 +29,7 @@ Public Class _dossier
         Dim doclist As New DataTable
         ' Only bit 1 of DocumentInfo loads documents. Otherwise doclist stays empty and every
         ' Document is Nothing.
-        If info.DocumentInfo And 1 Then
+        If Not IsNothing(info) AndAlso (info.DocumentInfo And 1) Then
             Dim _dU As New DocumentDto : _dU.info = info.DocumentInfo
             doclist = _document.AsTable(_dU)
         End If

@@ -95,7 +95,7 @@ Public Class _payslip
 						Dim tempObject = New Item With {.id = deduction.id, .Name = deduction.Name, .Value = deduction.Value}
 						tempObject.Base = Convert.ToInt32(.Earnings.Where(Function(x) x.id = deduction.Base).Select(Function(x) x.Amount).FirstOrDefault())
 						' If there is no matching earning (Base 0), the fixed amount is used.
-						tempObject.Amount = If(tempObject.Base > 0, Math.Round(tempObject.Base * deduction.Value, 2), deduction.Amount)
+						tempObject.Amount = If(deduction.Base > 0 AndAlso tempObject.Base > 0, Math.Round(tempObject.Base * deduction.Value, 2), deduction.Amount)
 						.Deductions.Add(tempObject)
 					End If
 				Next

@@ -24,7 +24,8 @@ Partial Public Class _rates
     End Function
     Public Shared Function GetAllRates(ByVal Rate As String, ByVal dt As Date) As Object
         If dt = Nothing Then dt = Today
-        Return GetRates(Rate, dt).ToString
+        Dim rates = GetRates(Rate, dt)
+        Return If(IsNothing(rates), Nothing, rates.ToString)
     End Function
     Public Shared Function GetRates(ByVal Rate As String, ByVal dt As Date) As XElement
         Dim schedule As Object = GetDBRates(100010)
@@ -133,6 +134,7 @@ Partial Public Class _rates
                     ' For each child, the last Date on or before dt gives the rate. A nonzero
                     ' amount scales it, for example 0.05 * 200 = 10.
                     For Each c As XElement In x.Elements
+                        r = Nothing
                         For Each d As XElement In c.Elements
                             If d.Name.LocalName = "Date" Then
                                 If dt >= Date.ParseExact(d.Attribute("date").Value.Trim, "yyyy-MM-dd", Nothing) Then

@@ -19,5 +19,13 @@ Public Class BitmapTests
         Assert.Equal("kept", IO.File.ReadAllText(folder & "contract-2022.txt"))
         Assert.False(IO.File.Exists(folder & "scan-missing.pdf"))
         Assert.False(IO.File.Exists(outside))
+        ' Each call hands its connection back: more calls open no more connections.
+        Dim port = CInt(Services.Server.Split(","c)(1))
+        Dim open = Function() Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().
+            Count(Function(c) c.State = Net.NetworkInformation.TcpState.Established AndAlso c.RemoteEndPoint.Port = port)
+        Dim before = open()
+        Services.Provider.ReadBitmap()
+        Services.Provider.ReadBitmap()
+        Assert.Equal(before, open())
     End Sub
 End Class

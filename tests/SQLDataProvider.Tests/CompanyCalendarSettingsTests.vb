@@ -100,6 +100,7 @@ Public Class CompanyCalendarSettingsTests
         Assert.Equal(0.05D, _rates.GetRate(0, "PSSSF", #6/30/2024#)("Employee")("Basic Salary"))
         Assert.Equal(1.5, CDbl(_rates.GetRate(0, "Overtime", #6/30/2024#, "Workingday")))
         Assert.Contains("value=""0.09""", _rates.GetAllRates("SalaryTax", #6/30/2021#))
+        Assert.Null(_rates.GetAllRates("SalaryTax", #6/30/2019#))
     End Sub
 
     <Fact>

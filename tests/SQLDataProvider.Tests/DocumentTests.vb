@@ -42,6 +42,7 @@ Public Class DocumentTests
         Assert.Empty(CType(Provider.Document(New Objects.DocumentDto With {.info = 1, .Collection = 5021, .id = 40001}), List(Of Objects.Document)))
         ' Without bit 1 there is no result at all.
         Assert.Null(Provider.Document(New Objects.DocumentDto With {.info = 2, .Collection = Correspondence}))
+        Assert.Null(Provider.Document(Nothing))
     End Sub
 
     <Fact>
@@ -55,5 +56,9 @@ Public Class DocumentTests
         Assert.Equal("Written warning - Late arrivals", records(1).Note)
         Assert.Equal("Memo - Letter", records(0).Note)
         Assert.Equal(40002, records(1).Document.id)
+        ' With no filter, every dossier and no documents.
+        Dim all = _dossier.GetAll(Nothing)
+        Assert.Contains(40041, all.Select(Function(d) d.id))
+        Assert.All(all, Sub(d) Assert.Null(d.Document))
     End Sub
 End Class

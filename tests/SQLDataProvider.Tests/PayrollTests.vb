@@ -104,7 +104,10 @@ Public Class PayrollTests
         SignIn()
         Dim result = Slip(New Employee With {.id = 1, .Contract = New List(Of Contract) From {New Contract With {.Salary = 1038000}},
             .Overtime = New List(Of Arrears) From {New Arrears With {.DateStart = #6/12/2024 6:00:00 PM#, .DateEnd = #6/12/2024 8:00:00 PM#},
-                New Arrears With {.DateStart = #6/23/2024 9:00:00 AM#, .DateEnd = #6/23/2024 12:00:00 PM#}}})
+                New Arrears With {.DateStart = #6/23/2024 9:00:00 AM#, .DateEnd = #6/23/2024 12:00:00 PM#}},
+            .Membership = New List(Of Item) From {New Item With {.id = 4, .Amount = 10000, .DateStart = #1/1/2024#, .DateEnd = #6/30/2024#}}})
         Assert.Equal({18000D, 36000D}, result.Earnings(1).Overtime.Select(Function(o) o.Amount))
+        ' A membership without a base deducts its amount, not a share of the overtime.
+        Assert.Equal(10000D, result.Deductions.Single.Amount)
     End Sub
 End Class

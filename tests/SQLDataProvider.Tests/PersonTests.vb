@@ -53,6 +53,16 @@ Public Class PersonTests
     Public Sub AddressGivesTheNewestPersonalCard()
         SignIn()
         Assert.Equal("2024-06-01", XElement.Parse(Provider.Address(20001)).Attribute("date").Value)
+        ' No address row, then an address without a Personal card: no address and no item.
+        Assert.Null(Provider.Address(20003))
+        Assert.Null(Provider.AddressItem(20003, "City"))
+        _data.Insert.Memory.Value(20003, 5162, "<AddressList><Person><Address type=""Emergency""><Cards/></Address></Person></AddressList>", "Xml")
+        Try
+            Assert.Null(Provider.Address(20003))
+            Assert.Null(Provider.AddressItem(20003, "City"))
+        Finally
+            _data.Edit.Memory.Delete(20003, 5162, Nothing, "Xml")
+        End Try
     End Sub
 
     <Fact>
