@@ -17,7 +17,7 @@ Public Class _allowances
                From dv In dg.DefaultIfEmpty() _
                Group Join t In _data.ds.Tables("Relation") On If(IsNothing(l), a("value"), l("value")) Equals t("object") Into tg = Group _
                From g In tg.DefaultIfEmpty() _
-               Group Join p In _data.ds.Tables("ShortText") On If(IsNothing(l), Nothing, l("value")) Equals p("object") Into q = Group _
+               Group Join p In _data.ds.Tables("ShortText").Select("Field=" & _data._structure.field.identif.name) On If(IsNothing(l), Nothing, l("value")) Equals p("object") Into q = Group _
                From c In q.DefaultIfEmpty() _
                Select New Welfare With {.id = w("object"), .Allowances = New Allowances With {.id = w("value"), .Account = New Identity With {.id = a("value")}, .Name = s("value") & If(IsNothing(c), Nothing, " - " & c("value")), .Value = If(IsNothing(g) OrElse IsNothing(dv), 0, dv("value")), .Base = If(IsNothing(g), 0, g("value")), .Amount = If(IsNothing(dv), 0, dv("value"))}}
            )

@@ -28,9 +28,12 @@ Public Module _group
 
     End Function
 
-    Public Function Offsringsa(_objectid As Integer, Optional AccountsOnly As Boolean = True) As List(Of Integer)
+    Public Function Offsringsa(_objectid As Integer, Optional AccountsOnly As Boolean = True, Optional seen As HashSet(Of Integer) = Nothing) As List(Of Integer)
 
         Dim groups As New List(Of Integer)
+        ' An object reached again, as in a cycle of relations, is not walked twice.
+        If seen Is Nothing Then seen = New HashSet(Of Integer)
+        If Not seen.Add(_objectid) Then Return groups
 
         ' Both tables are searched at every level, for relations of any field.
         For Each x In New List(Of DataTable) From {
@@ -43,7 +46,7 @@ Public Module _group
             ' Direct values are added before their own descendants.
             groups.AddRange(lg)
             For Each g In lg
-                groups.AddRange(Offsringsa(g, True))
+                groups.AddRange(Offsringsa(g, True, seen))
                 If Not AccountsOnly Then
                     groups.Add(g)
                 End If

@@ -24,7 +24,7 @@ Public Class _membership
                     From gmd In gm.DefaultIfEmpty
                     Group Join xb In _data.ds.Tables("Relation").Select("field=" & _data._structure.field.generic.type) On If(IsNothing(gxd), Nothing, gxd("value")) Equals xb("object") Into gb = Group
                     From gbd In gb.DefaultIfEmpty
-                    Group Join xn In _data.ds.Tables("ShortText").AsEnumerable On If(IsNothing(gxd), Nothing, gxd("value")) Equals xn("object") Into gn = Group
+                    Group Join xn In _data.ds.Tables("ShortText").Select("Field=" & _data._structure.field.identif.name) On If(IsNothing(gxd), Nothing, gxd("value")) Equals xn("object") Into gn = Group
                     From gnd In gn.DefaultIfEmpty
                     Select New Item With {.id = a("value"), .Employeeid = e("value"), .Name = an("value"), .Base = If(IsNothing(gbd), 0, gbd("value")), .Value = If(IsNothing(gbd) OrElse IsNothing(gmd), 0, gmd("value")), .Amount = If(IsNothing(gmd), 0, gmd("value")), .DateStart = ds("value"), .DateEnd = If(IsNothing(ged), _date.LastDayofMonth(Today), ged("value"))}
         Return query.ToList

@@ -117,15 +117,16 @@ Module _object
         Dim oname As Object
 
         ' ds is checked before dss, and the first table with a match wins. A table holding both a
-        ' name row and a language row for the object throws.
+        ' name row and a language row for the object gives the language row.
         For Each y In New List(Of DataTable) From {
             ds.Tables("ShortText"),
             dss.Tables("ShortText")
             }
 
             Dim ar = y.Select("object=" & _objectid & " and (field=" & _structure.field.identif.name & " or field=" & User.Language & ")").
+                                     OrderBy(Function(r) If(r("field") = User.Language, 0, 1)).
                                      Select(Function(r) r("value")).
-                                     SingleOrDefault
+                                     FirstOrDefault
 
 
             If Not IsNothing(ar) Then

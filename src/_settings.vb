@@ -5,6 +5,7 @@ Partial Public Class _settings
 
     Public Shared Sub Upload(ByVal file As String)
         _xml.Upload(_data.ds.Tables("Relation").Select("object=100010 and field=" & _data._structure.field.identif.settings)(0)("value"), _data._structure.field.identif.setup, file)
+        xdoc = New XDocument
     End Sub
 
     Public Shared Function GetAllSettings(ByVal id As String, ByVal name As String, ByVal group As String, ByVal dt As Date) As Object

@@ -60,6 +60,11 @@ Public Class CompanyCalendarSettingsTests
             ' As in a new run, where nothing is parsed yet and GetDefaults uploads the file first.
             GetType(_settings).GetField("xdoc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New XDocument)
             Assert.Equal(stamp, Provider.Settings_Defaults("Settings", "Defaults", "Stamp"))
+            ' A later upload is read at once.
+            settings.Element("Defaults").SetElementValue("Stamp", stamp & "-2")
+            settings.Save(file)
+            _settings.Upload(file)
+            Assert.Equal(stamp & "-2", Provider.Settings_Defaults("Settings", "Defaults", "Stamp"))
         Finally
             IO.File.Delete(file)
         End Try

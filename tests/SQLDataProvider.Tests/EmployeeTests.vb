@@ -21,15 +21,19 @@ Public Class EmployeeTests
         Assert.Equal({"Office.Standard", "Acme Ltd"}, {c.WorkShedule, c.Branch.Name})
         Assert.Equal({"Housing allowance - 10% of salary", "Transport allowance"}, c.Allowances.Select(Function(a) a.Name))
         Assert.Equal({0.1D, 5142D, 0D, 50000D}, {c.Allowances(0).Value, c.Allowances(0).Base, c.Allowances(1).Value, c.Allowances(1).Amount})
-        ' An allowance whose scale has a base but no rate gives no rate and no amount.
+        ' An allowance whose scale has a base but no rate gives no rate and no amount; a scale's
+        ' label in another language adds no allowance.
         _data.Insert.Memory.Value(30403, 5151, 30502, "Relation")
         _data.Insert.Memory.Value(30502, 5152, 5142, "Relation")
+        _data.Insert.Memory.Value(30501, 51, "10% vom Gehalt", "ShortText")
         Try
             Dim scaled = Provider.Employees(New EmployeeDto With {.Employeeid = 30002, .Info = 2}).Single.Contract.Single.Allowances.Single
             Assert.Equal({5142D, 0D, 0D}, {scaled.Base, scaled.Value, scaled.Amount})
+            Assert.Equal(2, Provider.Employees(New EmployeeDto With {.Employeeid = 30001, .Info = 2}).Single.Contract.Single.Allowances.Count)
         Finally
             _data.Edit.Memory.Delete(30403, 5151, 30502, "Relation")
             _data.Edit.Memory.Delete(30502, 5152, 5142, "Relation")
+            _data.Edit.Memory.Delete(30501, 51, Nothing, "ShortText")
         End Try
         Assert.Equal("Employment contract", john.Dossier.Single.Account.Name)
         Assert.Equal(2, john.Loan.Single.Repayments.Count)
@@ -97,12 +101,16 @@ Public Class EmployeeTests
         Dim rows = {({30003, 5136, 30703}), ({30703, 5152, 13401}), ({30703, 5151, 30712}), ({30712, 5152, 5142})}
         For Each r In rows : _data.Insert.Memory.Value(r(0), r(1), r(2), "Relation") : Next
         _data.Insert.Memory.Value(30703, 5113, #1/1/2024#, "Date")
+        _data.Insert.Memory.Value(30711, 51, "2% vom Gehalt", "ShortText")
         Try
             Dim scaled = Provider.Membership(New ItemDto With {.Employeeid = 30003}).Single
             Assert.Equal({5142D, 0D, 0D}, {scaled.Base, scaled.Value, scaled.Amount})
+            ' A scale's label in another language adds no membership.
+            Assert.Single(Provider.Membership(New ItemDto With {.Employeeid = 30001}))
         Finally
             For Each r In rows : _data.Edit.Memory.Delete(r(0), r(1), r(2), "Relation") : Next
             _data.Edit.Memory.Delete(30703, 5113, Nothing, "Date")
+            _data.Edit.Memory.Delete(30711, 51, Nothing, "ShortText")
         End Try
         Dim arrears = Provider.Arrears(New ItemDto With {.Employeeid = 30001})
         Assert.Equal({"Overtime", #6/8/2024 8:00:00 AM#, #6/8/2024 12:30:00 PM#}, {arrears(0).Name, arrears(0).DateStart, arrears(0).DateEnd})

@@ -86,6 +86,8 @@ Public Class LoadTests
         Dim modules = Provider.GetElementData(data, 5161, 10001)
         Assert.Equal(New Integer() {100041, 100042}, CType(modules, IDictionary).Keys.Cast(Of Integer).ToArray)
         Assert.Equal("Acme Ltd", Provider.GetName(100020))
+        ' A name and a label in the user's language: the label.
+        Assert.Equal("Delete record", Provider.GetName(90413))
         Assert.Equal("-", Provider.GetName(99999))
     End Sub
 

@@ -50,6 +50,13 @@ Public Class NavigationTests
         Assert.Equal({"Ann Baker", "Carl Dunn"}, Provider.Selection(90110).Select(Function(i) i.Name).ToArray)
         Assert.Equal({90411, 90413, 90421, 90451}, Provider.Selection(90400).Select(Function(i) i.id).ToArray)
         Assert.Equal("Delete record", Provider.Selection(90400)(1).Name)
+        ' A member whose relations lead back to it: its dossier's document names it as recipient.
+        _data.Insert.Memory.Value(61, 90110, 40021, "Relation")
+        Try
+            Assert.Equal({"Ann Baker", "Carl Dunn", "John Doe"}, Provider.Selection(90110).Select(Function(i) i.Name).OrderBy(Function(n) n).ToArray)
+        Finally
+            _data.Edit.Memory.Delete(61, 90110, 40021, "Relation")
+        End Try
     End Sub
 
     <Fact>
