@@ -18,7 +18,6 @@ Public Class _address
         If IsNothing(query) Then Return Nothing
         Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(query)
         Dim addresslist As New Dictionary(Of Date, String)
-        Dim personaladdress
         For Each adr In xdoc.Element("AddressList").Element("Person").Elements
             If adr.Name = "Address" And adr.Attribute("type") = "Personal" Then
                 For Each item In adr.Element("Cards").Elements

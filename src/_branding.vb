@@ -35,7 +35,6 @@ Public Class _branding
                             }).ToList
                 Dim Tree As New Dictionary(Of String, Object)
                 Dim maxlengthdiff As Integer = 0
-                Dim levelnumber As Integer
                 For Each item In Files
                     ' The prefix length is taken from the first file only. It counts the path
                     ' segments up to and including the file table's own, so "a\b\GraphicDesign\x"
@@ -84,7 +83,6 @@ Public Class _branding
         Dim tree2 As XElement = New XElement("Menu")
         Dim attr As XAttribute
         Dim NewNode As String
-        Dim NewAttribute As XElement
         ' Each row is read by position: 0 is the folder flag, 1 the stream id, 2 the path, 3
         ' the name, 4 the type and 5 the parent. The first row's path is taken as the root.
         Dim structureref = rst(0)(2)

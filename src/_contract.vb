@@ -1,6 +1,4 @@
 Imports Objects
-Imports Objects.SubSonic.Sql
-Imports Objects.SubSonic.Query
 Imports Microsoft.VisualBasic
 Imports System.Text.Json
 Imports SQLDataProvider._data
