@@ -36,8 +36,8 @@ Public Class DataProvider
             ' expiry.
             If Not _data.RedisDb.KeyExists("dss:" & table.TableName) Then
                 ' Each row becomes an Object/Field/Value triple.
-                Dim ssstr = table.AsEnumerable().Select(Function(r) New With {.[Object] = r("object"), .Field = r("Field"), .Value = r("Value")}).ToList
-                _data.RedisDb.StringSet("dss:" & table.TableName, JsonSerializer.Serialize(ssstr), TimeSpan.FromHours(18))
+                Dim triples = table.AsEnumerable().Select(Function(r) New With {.[Object] = r("object"), .Field = r("Field"), .Value = r("Value")}).ToList
+                _data.RedisDb.StringSet("dss:" & table.TableName, JsonSerializer.Serialize(triples), TimeSpan.FromHours(18))
 
             End If
         Next
@@ -56,7 +56,7 @@ Public Class DataProvider
         ' Joins each relation's value to the name of the object it points to. The group join finds
         ' a Group relation whose value is this object, and DefaultIfEmpty keeps rows without one,
         ' which get a Nothing Parent. Rows come out in ascending relation object id.
-        Dim sId2 = From r In myJoin
+        Dim structureRows = From r In myJoin
                    Join s In left2 On r.r("value") Equals s("object")
                    Group Join p In _data.dss.Tables("Relation").Select(" field=" & _data._structure.element.Group) On r.r("object") Equals p("value") Into gb = Group
                    From gbd In gb.DefaultIfEmpty
@@ -70,13 +70,13 @@ Public Class DataProvider
 
         ' ToList runs the whole query here, before the next line replaces _data._structure with an
         ' empty ExpandoObject.
-        Dim Ll = sId2.ToList
+        Dim rows = structureRows.ToList
         ' From here on _structure holds only what GetElement builds from the rows, not the system
         ' structure read above.
         _data._structure = New ExpandoObject
-        For Each sTr As sobj In Ll
+        For Each row As sobj In rows
             ' GetElement returns the updated structure, so it is assigned back on every row.
-            _data._structure = _expando.GetElement(_data._structure, sTr)
+            _data._structure = _expando.GetElement(_data._structure, row)
         Next
 
 
@@ -127,11 +127,11 @@ Public Class DataProvider
         ' Maps object id to its field 101 ShortText value. No expiry is set on this hash, and it
         ' is built only when missing, so Refresh does not rebuild it.
         If Not _data.RedisDb.KeyExists(User.License & ":Names") Then
-            Dim kd = _data.ds.Tables("ShortText").Select("Field =101")
-            Dim Hes() = (From h In kd
+            Dim nameRows = _data.ds.Tables("ShortText").Select("Field =101")
+            Dim nameEntries() = (From h In nameRows
                          Select New HashEntry(h("Object").ToString, h("value").ToString)).ToArray
 
-            _data.RedisDb.HashSet(User.License & ":Names", Hes)
+            _data.RedisDb.HashSet(User.License & ":Names", nameEntries)
 
         End If
     End Sub
@@ -387,9 +387,9 @@ Public Class DataProvider
 
     Public Function CreateObject(_object As Objects.SaveDto) Implements IDataProvider.CreateObject
         ' Wraps the single object in a list so it goes through the same Save path as batch saves.
-        Dim aa As New List(Of Objects.SaveDto)
-        aa.Add(_object)
-        Return _data.Save(aa)
+        Dim saves As New List(Of Objects.SaveDto)
+        saves.Add(_object)
+        Return _data.Save(saves)
 
 
     End Function

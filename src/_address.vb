@@ -11,10 +11,10 @@ Public Class _address
         _data.Save(saves)
     End Sub
     Shared Function GetAddress(Personid As Integer)
-        Dim adress = _data.ds.Tables("Xml").Select("object=" & Personid & " and field = " & _data._structure.field.identif.address)
+        Dim addresses = _data.ds.Tables("Xml").Select("object=" & Personid & " and field = " & _data._structure.field.identif.address)
         ' SingleOrDefault gives Nothing when no row exists and throws when more than one row
         ' matches.
-        Dim query = adress.Select(Function(adr) adr("value")).SingleOrDefault
+        Dim query = addresses.Select(Function(adr) adr("value")).SingleOrDefault
         If IsNothing(query) Then Return Nothing
         Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(query)
         Dim addresslist As New Dictionary(Of Date, String)
@@ -56,18 +56,18 @@ Public Class _address
                        Select New Person With {.id = r("value"), .Address = adr("value")}).ToList
         End If
         For Each p In Persons
-            Dim personaladress = _data.ds.Tables("Xml").Select("Object=" & p.id & "and field = " & _data._structure.field.identif.address)
+            Dim personaladdress = _data.ds.Tables("Xml").Select("Object=" & p.id & "and field = " & _data._structure.field.identif.address)
 
-            Dim query = personaladress.Select(Function(adr) adr("value")).SingleOrDefault
+            Dim query = personaladdress.Select(Function(adr) adr("value")).SingleOrDefault
             Dim cards As New List(Of Card)
             If Not IsNothing(query) Then
                 Dim cardlist As New List(Of CardItem)
                 Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(query)
-                Dim add = xdoc.Elements("AddressList").Elements("Person").Elements("Address")
-                If Not IsNothing(add) Then
+                Dim addresses = xdoc.Elements("AddressList").Elements("Person").Elements("Address")
+                If Not IsNothing(addresses) Then
                     'card information
                     If (info.Personinfo And 16) Then
-                        For Each adr In add.Where(Function(x As XElement) x.Attribute("type").Value = "Personal").Elements
+                        For Each adr In addresses.Where(Function(x As XElement) x.Attribute("type").Value = "Personal").Elements
                             For Each ite In adr.Elements("Card")
                                 ' Each card gets its own fresh item list, so items from
                                 ' different cards never mix.
@@ -83,24 +83,24 @@ Public Class _address
                         Next
                     End If
                     'contact information
-                    If (info.Personinfo And 32) Then p.Contact = GetContact(add, "Emergency", p)
-                    If (info.Personinfo And 64) Then p.References = GetContact(add, "Reference", p)
+                    If (info.Personinfo And 32) Then p.Contact = GetContact(addresses, "Emergency", p)
+                    If (info.Personinfo And 64) Then p.References = GetContact(addresses, "Reference", p)
 
                 End If
             End If
         Next
         Return Persons
     End Function
-    Shared Function GetContact(add As IEnumerable(Of XElement), contact As String, p As Objects.Person)
-        Dim exc As New List(Of Contact)
-        For Each co In add.Where(Function(x As XElement) x.Attribute("type").Value = contact).Elements
+    Shared Function GetContact(addresses As IEnumerable(Of XElement), contact As String, p As Objects.Person)
+        Dim contacts As New List(Of Contact)
+        For Each co In addresses.Where(Function(x As XElement) x.Attribute("type").Value = contact).Elements
             If Not IsNothing(co.Element("Contact")) Then
                 For Each con In co.Elements
                     ' The list is attached to the contact before it is filled, so the cards
                     ' added below still reach the contact.
                     Dim cards As New List(Of Card)
                     ' A missing name becomes "Unknown" and a missing title stays Nothing.
-                    exc.Add(New Contact With {.id = con.Attribute("id").Value, .Name = If(IsNothing(con.Attribute("name")), "Unknown", con.Attribute("name").Value), .Title = If(IsNothing(con.Attribute("title")), Nothing, con.Attribute("title").Value), .Account = New Identity With {.Name = contact}, .Cards = cards})
+                    contacts.Add(New Contact With {.id = con.Attribute("id").Value, .Name = If(IsNothing(con.Attribute("name")), "Unknown", con.Attribute("name").Value), .Title = If(IsNothing(con.Attribute("title")), Nothing, con.Attribute("title").Value), .Account = New Identity With {.Name = contact}, .Cards = cards})
                     If Not IsNothing(con.Elements("Cards")) Then
                         For Each ca In con.Elements("Cards")
                             If Not IsNothing(ca.Element("Card")) Then
@@ -118,6 +118,6 @@ Public Class _address
                 Next
             End If
         Next
-        Return exc
+        Return contacts
     End Function
 End Class

@@ -1,5 +1,5 @@
 Public Class _branding
-    Shared Alist As List(Of Hashtable)
+    Shared SvgFiles As List(Of Hashtable)
     Public Shared Function GetNavMenu() As Object
         Dim a As New Objects.Artwork
         Dim b As New Objects.User
@@ -14,7 +14,7 @@ Public Class _branding
 
     Public Shared Function GetAll(objectid As Integer, User As Objects.User, Optional _Objectid As Integer = 0) As Object
         Dim Filestable As String = "GraphicDesign"
-        Alist = DataAccess.ReadTable("SELECT stream_id,file_stream FROM " + Filestable + " where file_type='svg'")
+        SvgFiles = DataAccess.ReadTable("SELECT stream_id,file_stream FROM " + Filestable + " where file_type='svg'")
 
         Dim toreturn As New List(Of Objects.Artwork)
         Dim objectsdatarelation As DataRow() = _data.ds.Tables("ShortText").[Select]("object=" & objectid & " and field=" & _data._structure.field.identif.Folder)
@@ -48,9 +48,9 @@ Public Class _branding
                     End If
                 Next
                 For Each f In Files.Where(Function(x) x.isFolder = True And x.Path.Split("\").Length = maxlengthdiff + 1).ToList
-                    Dim childrens = GetChildren(Files, maxlengthdiff + 1, f.Name)
+                    Dim children = GetChildren(Files, maxlengthdiff + 1, f.Name)
                     ' Unlike GetChildren, a repeated root folder name makes Add throw.
-                    Tree.Add(f.Name, childrens)
+                    Tree.Add(f.Name, children)
                 Next
                 Return Tree
             End If
@@ -62,25 +62,25 @@ Public Class _branding
         'level+1
         Dim Files As List(Of Objects.FileTable) = rsts.Where(Function(x) x.isFolder = True And x.Path.Split("\").Length > pos And x.Path.Split("\").Length <= pos + 1).Where(Function(x) x.Path.Split("\")(pos - 1) = Name).ToList
         For Each f In Files
-            Dim childrens = GetChildren(rsts, pos + 1, f.Name)
+            Dim children = GetChildren(rsts, pos + 1, f.Name)
             ' Files are listed only under folders that have no subfolders.
-            If childrens.count = 0 Then 'If last level
+            If children.count = 0 Then 'If last level
                 Dim filesinsamelevel = rsts.Where(Function(x) x.isFolder = False And x.Path.Split("\").Length > pos).Where(Function(x) x.Path.Split("\")(pos - 1) = Name And x.Path.Split("\")(pos) = f.Name)
 
                 ' Leaf groups key on the name minus ".extension", then on the extension:
                 ' "logo.svg" and "logo.png" give "logo" → {svg, png}. Two files with the same
                 ' base name and extension in one folder make ToDictionary throw.
-                childrens = filesinsamelevel.GroupBy(Function(x) x.Name.Replace("." & x.Extension, String.Empty)).[Select](Function(x) x).ToDictionary(Function(x) x.Key, Function(x) x.Select(Function(y) y).ToDictionary(Function(z) z.Extension, Function(z) z.FileId)).ToList
+                children = filesinsamelevel.GroupBy(Function(x) x.Name.Replace("." & x.Extension, String.Empty)).[Select](Function(x) x).ToDictionary(Function(x) x.Key, Function(x) x.Select(Function(y) y).ToDictionary(Function(z) z.Extension, Function(z) z.FileId)).ToList
             End If
             ' If two subfolders share a name, only the first one is kept.
             If Not Tree.ContainsKey(f.Name) Then
-                Tree.Add(f.Name, childrens)
+                Tree.Add(f.Name, children)
             End If
         Next
         Return Tree
     End Function
     Public Shared Function Toxml(rst As Object)
-        Dim tree2 As XElement = New XElement("Menu")
+        Dim tree As XElement = New XElement("Menu")
         Dim attr As XAttribute
         Dim NewNode As String
         ' Each row is read by position: 0 is the folder flag, 1 the stream id, 2 the path, 3
@@ -98,9 +98,9 @@ Public Class _branding
             If Not IsDBNull(r(5)) Then
                 ' Parents are found by element name, so rows must come with each folder before
                 ' its contents; First throws when the parent element has not been added yet.
-                foundparent = tree2.Descendants("id-" + r(5).ToString()).First
+                foundparent = tree.Descendants("id-" + r(5).ToString()).First
             Else
-                foundparent = tree2
+                foundparent = tree
             End If
 
             If Not IsNothing(foundparent) Then
@@ -121,11 +121,11 @@ Public Class _branding
                             ' Cuts ".extension" off the end: "logo-RGB.svg" with "svg" removes
                             ' 4 characters from index 8, leaving "logo-RGB".
                             Dim filenamewithoutextension As String = r(3).ToString.Remove(r(3).length - r(4).length - 1, r(4).length + 1)
-                            Dim mm = filenamewithoutextension.Split("-", StringSplitOptions.None)
+                            Dim parts = filenamewithoutextension.Split("-", StringSplitOptions.None)
                             ' A trailing colour-model suffix is dropped, so RGB and CMYK files
                             ' of the same artwork share one node.
-                            If mm(mm.Length - 1) = "RGB" Or mm(mm.Length - 1) = "CMYK" Then
-                                filenamewithoutextension = filenamewithoutextension.Replace("-" + mm(mm.Length - 1), "")
+                            If parts(parts.Length - 1) = "RGB" Or parts(parts.Length - 1) = "CMYK" Then
+                                filenamewithoutextension = filenamewithoutextension.Replace("-" + parts(parts.Length - 1), "")
                             End If
 
 
@@ -149,7 +149,7 @@ Public Class _branding
                 End If
             End If
         Next
-        Return tree2
+        Return tree
     End Function
     Public Shared Sub GetFileType(r As Hashtable, xl As XElement)
         ' The extension is stored with its dot, for example ".svg".

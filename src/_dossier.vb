@@ -30,23 +30,23 @@ Public Class _dossier
         ' Only bit 1 of DocumentInfo loads documents. Otherwise doclist stays empty and every
         ' Document is Nothing.
         If Not IsNothing(info) AndAlso (info.DocumentInfo And 1) Then
-            Dim _dU As New DocumentDto : _dU.info = info.DocumentInfo
-            doclist = _document.AsTable(_dU)
+            Dim documentInfo As New DocumentDto : documentInfo.info = info.DocumentInfo
+            doclist = _document.AsTable(documentInfo)
         End If
         Dim relation = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
-        Dim ayaID = _data.ds.Tables("Relation").Select("Field=" & _data._structure.field.identif.account)
+        Dim accounts = _data.ds.Tables("Relation").Select("Field=" & _data._structure.field.identif.account)
         ' An empty include list lets every account through before the exclude list is applied.
-        Dim docdossier = From r In relation Join a In ayaID On r("value") Equals a("Object") Select r, a Where (If(include.Count > 0, include.Contains(CInt(a("value"))), True) And If(exclude.Count > 0, Not exclude.Contains(CInt(a("value"))), True))
-        Dim ayadesc = _data.ds.Tables("ShortText").Select("Field=" & _data.User.Language)
-        Dim ayaDescD = From a In docdossier Join an In ayadesc On a.a("value") Equals an("object") Select a, an
+        Dim docdossier = From r In relation Join a In accounts On r("value") Equals a("Object") Select r, a Where (If(include.Count > 0, include.Contains(CInt(a("value"))), True) And If(exclude.Count > 0, Not exclude.Contains(CInt(a("value"))), True))
+        Dim accountNames = _data.ds.Tables("ShortText").Select("Field=" & _data.User.Language)
+        Dim namedDossiers = From a In docdossier Join an In accountNames On a.a("value") Equals an("object") Select a, an
         Dim date_Doc = _data.ds.Tables("Date").Select("Field=" & _data._structure.field.chrono.date)
-        Dim ayaDate = From a In ayaDescD Join d In date_Doc On a.a.r("value") Equals d("object") Select a, d
-        Dim notato = _data.ds.Tables("ShortText").Select("Field=" & _data._structure.field.desc.note)
+        Dim datedDossiers = From a In namedDossiers Join d In date_Doc On a.a.r("value") Equals d("object") Select a, d
+        Dim notes = _data.ds.Tables("ShortText").Select("Field=" & _data._structure.field.desc.note)
         Dim relDoc = _data.ds.Tables("Relation").Select("Field=" & _data._structure.field.identif.document)
         ' These group joins with DefaultIfEmpty are left joins. A dossier with several notes or
         ' document relations yields one item per match.
-        Dim result = From a In ayaDate
-                     Group Join n In notato On a.a.a.r("value") Equals n("object") Into gn = Group
+        Dim result = From a In datedDossiers
+                     Group Join n In notes On a.a.a.r("value") Equals n("object") Into gn = Group
                      From gnd In gn.DefaultIfEmpty()
                      Group Join x In relDoc On a.a.a.r("value") Equals x("object") Into gx = Group
                      From gxd In gx.DefaultIfEmpty()
@@ -68,9 +68,9 @@ Public Class _dossier
     ''' with its list of dossiers.
     ''' </summary>
     Public Shared Function AsTable(ByVal info As DossierDto) As DataTable
-        Dim DSS = GetAll(info)
+        Dim dossiers = GetAll(info)
         Dim singleDossier = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
-        Dim lJoin = From r In DSS Join e In singleDossier On r.id Equals e("value") Select r, e
+        Dim lJoin = From r In dossiers Join e In singleDossier On r.id Equals e("value") Select r, e
         Dim dossierDocument = From a In lJoin Group By key = a.e("object") Into c = Group Select key, Leafs = c.Select(Function(g) g.r).ToList
         Dim DSST = dossierDocument.CopyToDataTable
         Return DSST
@@ -80,23 +80,23 @@ Public Class _dossier
     ''' ToDictionary throws if one contract matches more than one dated dossier.
     ''' </summary>
     Public Shared Function Terminated(ByVal info As ContractDto) As Dictionary(Of Integer, Date)
-        Dim contratto = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
-        Dim dataContratto = _data.ds.Tables("Date").Select("field=" & _data._structure.field.chrono.date)
-        Dim datadoc = From r In contratto Join d In dataContratto On r("value") Equals d("object") Select r, d Where If(IsNothing(info.Period.DateStart), Nothing, d("value") <= info.Period.DateEnd)
-        Dim affera = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.identif.account & " and value=13105")
-        Dim terminato = From a In datadoc Join t In affera On a.r("value") Equals t("object") Select key = CInt(a.r("object")), value = CDate(a.d("value"))
-        Return terminato.ToDictionary(Function(x) x.key, Function(x) x.value)
+        Dim dossiers = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
+        Dim dates = _data.ds.Tables("Date").Select("field=" & _data._structure.field.chrono.date)
+        Dim datedDossiers = From r In dossiers Join d In dates On r("value") Equals d("object") Select r, d Where If(IsNothing(info.Period.DateStart), Nothing, d("value") <= info.Period.DateEnd)
+        Dim terminations = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.identif.account & " and value=13105")
+        Dim terminatedEmployees = From a In datedDossiers Join t In terminations On a.r("value") Equals t("object") Select key = CInt(a.r("object")), value = CDate(a.d("value"))
+        Return terminatedEmployees.ToDictionary(Function(x) x.key, Function(x) x.value)
     End Function
     ''' <summary>
     ''' The date bound is inclusive, and ids are not deduplicated.
     ''' </summary>
     Public Shared Function TerminatedList(ByVal dt As Date) As List(Of Integer)
-        Dim contratto = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
-        Dim dataContratto = _data.ds.Tables("Date").Select("field=" & _data._structure.field.chrono.date)
-        Dim datadoc = From r In contratto Join d In dataContratto On r("value") Equals d("object") Select r, d Where d("value") <= dt
-        Dim affera = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.identif.account & " and value=13105")
-        Dim terminato = From a In datadoc Join t In affera On a.r("value") Equals t("object") Select CInt(a.r("object"))
-        Return terminato.ToList
+        Dim dossiers = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
+        Dim dates = _data.ds.Tables("Date").Select("field=" & _data._structure.field.chrono.date)
+        Dim datedDossiers = From r In dossiers Join d In dates On r("value") Equals d("object") Select r, d Where d("value") <= dt
+        Dim terminations = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.identif.account & " and value=13105")
+        Dim terminatedEmployees = From a In datedDossiers Join t In terminations On a.r("value") Equals t("object") Select CInt(a.r("object"))
+        Return terminatedEmployees.ToList
     End Function
 
 End Class

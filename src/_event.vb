@@ -35,7 +35,7 @@ Public Class _event
                 Dim type_ As String = Mid([event].Recurrence, 1, 2)
                 ' Everything from the eighth character on is the repeat interval in minutes,
                 ' and it must be a nonzero integer.
-                Dim rif As Integer = Mid([event].Recurrence, 8, [event].Recurrence.Length - 1)
+                Dim interval As Integer = Mid([event].Recurrence, 8, [event].Recurrence.Length - 1)
                 Dim start As Date
                 ' If characters 3 to 6 equal 1, the anchor is Easter; if 2, two days before
                 ' Easter. Otherwise characters 3-4 give the month and 5-6 the day.
@@ -49,15 +49,15 @@ Public Class _event
                 End If
                 ' This is the number of minutes in one year from the anchor: 525600, or 527040
                 ' when the span crosses 29 February.
-                Dim _currentEpoch As Long = DateDiff(DateInterval.Minute, start, DateAdd(DateInterval.Year, 1, start))
+                Dim minutesInYear As Long = DateDiff(DateInterval.Minute, start, DateAdd(DateInterval.Year, 1, start))
                 ' The occurrence count is rounded to nearest. For example, a weekly interval
                 ' of 10080 gives 525600 / 10080 = 52.14, so 52.
-                Dim index As Integer = CInt(_currentEpoch / rif)
+                Dim index As Integer = CInt(minutesInYear / interval)
                 For y = 1 To index
                     Dim field As New Dictionary(Of String, Date)
                     If y > 1 Then
                         ' Later occurrences get their number appended, e.g. "Name 2".
-                        field.Add([event].Name & " " & y, DateAdd(DateInterval.Minute, (y - 1) * rif, start))
+                        field.Add([event].Name & " " & y, DateAdd(DateInterval.Minute, (y - 1) * interval, start))
                     Else
                         field.Add([event].Name, start)
                     End If

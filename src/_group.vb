@@ -3,7 +3,7 @@ Imports System.Data
 Imports SQLDataProvider._data
 
 Public Module _group
-    Public Function Offsrings(_objectid As Integer, Optional AccountsOnly As Boolean = True) As List(Of Integer)
+    Public Function Offsprings(_objectid As Integer, Optional AccountsOnly As Boolean = True) As List(Of Integer)
 
         Dim groups As New List(Of Integer)
         Dim ar As DataRow()
@@ -15,7 +15,7 @@ Public Module _group
         ' Nested results come first, then the group id, then direct children. Duplicates are kept.
         For Each x In lg
             ' Deeper levels always pass True, so only first-level group ids are added.
-            groups.AddRange(Offsrings(x, True))
+            groups.AddRange(Offsprings(x, True))
             If Not AccountsOnly Then
                 groups.Add(x)
             End If
@@ -28,7 +28,7 @@ Public Module _group
 
     End Function
 
-    Public Function Offsringsa(_objectid As Integer, Optional AccountsOnly As Boolean = True, Optional seen As HashSet(Of Integer) = Nothing) As List(Of Integer)
+    Public Function AllOffsprings(_objectid As Integer, Optional AccountsOnly As Boolean = True, Optional seen As HashSet(Of Integer) = Nothing) As List(Of Integer)
 
         Dim groups As New List(Of Integer)
         ' An object reached again, as in a cycle of relations, is not walked twice.
@@ -46,7 +46,7 @@ Public Module _group
             ' Direct values are added before their own descendants.
             groups.AddRange(lg)
             For Each g In lg
-                groups.AddRange(Offsringsa(g, True, seen))
+                groups.AddRange(AllOffsprings(g, True, seen))
                 If Not AccountsOnly Then
                     groups.Add(g)
                 End If

@@ -1,23 +1,23 @@
 Public Class _loan
 
     Public Shared Function GetAll(info) As List(Of Objects.Loan)
-        Dim prepayment = New DataTable
+        Dim repayments = New DataTable
         ' Bitwise test: recorded repayments are gathered only when the lowest bit of loaninfo is
-        ' set. Otherwise prepayment stays an empty table, so every loan gets no repayments, Paid 0
+        ' set. Otherwise repayments stays an empty table, so every loan gets no repayments, Paid 0
         ' and Remain equal to Tenure.
         If 1 And info.loaninfo Then
             Dim loan = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.repayment).Join(_data.ds.Tables("Decimal").Select("Field=" & _data._structure.field.quant.amount), Function(r) r("value"), Function(m) m("object"), Function(r, m) New With {r, m})
-            Dim sort = loan.Join(_data.ds.Tables("Date").Select("Field=" & _data._structure.field.chrono.date), Function(a) a.r("value"), Function(d) d("object"), Function(a, d) New With {a.r, a.m, d}).GroupBy(Function(a) a.r("object"), Function(key, a) New With {.key = key, .c = a})
-            Dim process = From a In sort
+            Dim byLoan = loan.Join(_data.ds.Tables("Date").Select("Field=" & _data._structure.field.chrono.date), Function(a) a.r("value"), Function(d) d("object"), Function(a, d) New With {a.r, a.m, d}).GroupBy(Function(a) a.r("object"), Function(key, a) New With {.key = key, .c = a})
+            Dim process = From a In byLoan
                           Let details = (From g In a.c Select New Objects.Payment With {.id = g.r("value"), .Date = g.d("value"), .Amount = g.m("value")}).ToList()
                           Select New With {.key = a.key, .Details = (From x In details Order By x.Date).ToList()}
-            prepayment = CustomLINQtoDataSetMethods.CopyToDataTable(process)
+            repayments = CustomLINQtoDataSetMethods.CopyToDataTable(process)
         End If
         ' Concatenating Nothing adds no text, so an employeeid of zero or less selects every
         ' employee. Loanid on the next line works the same way.
-        Dim loanobject = _data.ds.Tables("Relation").Select("object=" & _data._structure.Structure.Identity & " and field=" & _data._structure.cluster.identity.employee & If(info.employeeid > 0, " and value=" & info.employeeid, Nothing))
+        Dim employees = _data.ds.Tables("Relation").Select("object=" & _data._structure.Structure.Identity & " and field=" & _data._structure.cluster.identity.employee & If(info.employeeid > 0, " and value=" & info.employeeid, Nothing))
         Dim object_document_loan = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.loan & If(info.loanid > 0, " and value=" & info.loanid, Nothing))
-        Dim ob1 = loanobject.Join(object_document_loan, Function(e) e("value"), Function(r) r("object"), Function(e, r) New With {e, r})
+        Dim ob1 = employees.Join(object_document_loan, Function(e) e("value"), Function(r) r("object"), Function(e, r) New With {e, r})
         Dim loanidentif = _data.ds.Tables("ShortText").Select("Field=" & _data._structure.field.identif.name)
         ' These are inner joins, so a loan missing a name, account, account name, amount, tenure
         ' or date is dropped from the result.
@@ -32,7 +32,7 @@ Public Class _loan
         Dim ob5 = ob4.Join(_data.ds.Tables("Integer").Select("Field=" & _data._structure.field.quant.tenure), Function(a) a.a.a.b.a.r("value"), Function(t) t("object"), Function(a, t) New With {a, t})
         Dim dates = _data.ds.Tables("Date").Select("Field=" & _data._structure.field.chrono.date)
         Dim ob6 = ob5.Join(dates, Function(a) a.a.a.a.b.a.r("value"), Function(d) d("object"), Function(a, d) New With {a, d})
-        Dim ob7 = ob6.GroupJoin(prepayment.AsEnumerable, Function(a) a.a.a.a.a.b.a.r("value"), Function(rp) rp("key"), Function(a, b) New With {a, .gr = b})
+        Dim ob7 = ob6.GroupJoin(repayments.AsEnumerable, Function(a) a.a.a.a.a.b.a.r("value"), Function(rp) rp("key"), Function(a, b) New With {a, .gr = b})
         ' DefaultIfEmpty keeps loans that have no repayment group. grd(1) is the Details column,
         ' which sits after key.
         Dim kaha = (From a In ob7
@@ -62,12 +62,12 @@ Public Class _loan
         Dim ttenure = loanamount.Join(otenure, Function(a) a.r("value"), Function(t) t("object"), Function(a, t) New With {a, t})
         Dim odate = _data.ds.Tables("Date").Select("Field=" & _data._structure.field.chrono.date)
         Dim process = ttenure.Join(odate, Function(a) a.a.r("value"), Function(d) d("object"), Function(a, d) New With {a.a.r, a.a.m, a.t, d})
-        Dim sort = process.GroupBy(Function(a) a.r("value"), Function(key, a) New With {.key = key, .c = a})
-        Dim sort2 = (From a In sort
+        Dim byLoan = process.GroupBy(Function(a) a.r("value"), Function(key, a) New With {.key = key, .c = a})
+        Dim loanGroups = (From a In byLoan
                    Let details = (From c In a.c Select New Objects.Loan With {.Date = c.d("value"), .Amount = c.m("value"), .Tenure = c.t("value")})
                    Select New With {.key = a.key, .Details = details.ToList}).ToList
         Dim okay
-        For Each loans In sort2
+        For Each loans In loanGroups
             For Each loan In loans.Details
                 loan.Repayments = New List(Of Objects.Payment)
                 For tenure = 1 To loan.Tenure
@@ -85,7 +85,7 @@ Public Class _loan
             Next
         Next
         ' Details holds one repayment list for each loan row in the group.
-        Dim process2 = From r In sort2
+        Dim process2 = From r In loanGroups
                        Let object_ = r.key,
                        repayments = (From x In r.Details Select x.Repayments).ToList
                        Select New With {.key = object_, .Details = repayments}

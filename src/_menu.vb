@@ -1,7 +1,7 @@
 Imports Objects
 
 Public Class _menu
-    Private Shared MunuesOrder As Generic.Dictionary(Of Integer, Object)
+    Private Shared MenusOrder As Generic.Dictionary(Of Integer, Object)
     ''' <summary>
     ''' Returns Nothing when there is no user or no license, but an empty dictionary when the user
     ''' may see menus and the element has none.
@@ -95,15 +95,15 @@ Public Class _menu
 
     Public Shared Function Selection(ByVal _objectid As Integer)
 
-        Dim groups = _group.Offsringsa(_data._structure.root.sidebarelements, True)
+        Dim groups = _group.AllOffsprings(_data._structure.root.sidebarelements, True)
         ' Sidebar groups list the objects related to them by their identifier name. Any other
         ' object lists its group and child relations by text in the user's language.
         If groups.Contains(_objectid) Then
             Dim dr As Data.DataRow() = _data.ds.Tables("Relation").Select("field=" & _objectid)
-            Dim textupd As Data.DataRow() = _data.ds.Tables("ShortText").Select("field=" & _data._structure.field.identif.name)
+            Dim names As Data.DataRow() = _data.ds.Tables("ShortText").Select("field=" & _data._structure.field.identif.name)
 
             ' The inner join drops entries that have no matching text.
-            Return (From r In dr Join n In textupd On r("value") Equals n("object") Select New Identity With {.id = r("value"), .Name = n("value")}).ToList
+            Return (From r In dr Join n In names On r("value") Equals n("object") Select New Identity With {.id = r("value"), .Name = n("value")}).ToList
 
 
         Else

@@ -5,15 +5,15 @@ Public Class _payroll
         Dim payroll As Payroll
 
         Dim payrollSettings = New Setting
-        Dim pssssf_employee = New Rate
+        Dim psssf_employee = New Rate
 
-        pssssf_employee.Name = "PSSSF.Employee"
+        psssf_employee.Name = "PSSSF.Employee"
         ' "PSSSF.Employee" splits into scheme "PSSSF" and key "Employee". The rate is looked up by
         ' scheme as of the period end date, then read under that key.
-        Dim scheme = pssssf_employee.Name.Split(".")
-        pssssf_employee.CalculateOn = _data.GetKey(_rates.GetRate(0, scheme(0), info.Period.DateEnd, Nothing, False)(scheme(1)))
-        pssssf_employee.Value = _data.GetValue(_rates.GetRate(0, scheme(0), info.Period.DateEnd, Nothing, False)(scheme(1)))
-        payrollSettings.Contributions.Add(pssssf_employee)
+        Dim scheme = psssf_employee.Name.Split(".")
+        psssf_employee.CalculateOn = _data.GetKey(_rates.GetRate(0, scheme(0), info.Period.DateEnd, Nothing, False)(scheme(1)))
+        psssf_employee.Value = _data.GetValue(_rates.GetRate(0, scheme(0), info.Period.DateEnd, Nothing, False)(scheme(1)))
+        payrollSettings.Contributions.Add(psssf_employee)
 
         Dim payee = New Rate
         payee.Name = "PAYE"

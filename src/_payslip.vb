@@ -29,12 +29,12 @@ Public Class _payslip
 					tempObject.Minutes = DateDiff(DateInterval.Minute, o.DateStart, o.DateEnd)
 					tempObject.Date = o.DateStart
 					tempObject.Rate = 2
-					Dim someRate = _rates.GetRate(0, "Overtime", o.DateStart, "Workingday", False)
+					Dim workingDayRate = _rates.GetRate(0, "Overtime", o.DateStart, "Workingday", False)
 					Dim ws = _settings.GetSetting("WorkShedule", "Office", "Standard", o.DateStart)
 					Dim days() As Integer = {64, 1, 2, 4, 8, 16, 32}
 					For Each t In ws.values
 						' A working day of the schedule is paid at the working-day rate; other days keep rate 2.
-						If (days(o.DateStart.DayOfWeek) And t) Then tempObject.Rate = someRate
+						If (days(o.DateStart.DayOfWeek) And t) Then tempObject.Rate = workingDayRate
 						' Worked example: a salary of 1,038,000 / 10380 = 100 per minute; 90
 						' minutes × rate 2 = 18,000.
 						If (Not IsNothing(info.Employee.Contract)) Then tempObject.Amount = Math.Round(((info.Employee.Contract.First().Salary / 10380) * tempObject.Minutes) * tempObject.Rate, 2)
@@ -61,8 +61,8 @@ Public Class _payslip
 				End If
 			End If
 			.Earned = Math.Round(.Earnings.Sum(Function(x) x.Amount), 2)
-			For Each tes In info.Settings.Select(Function(x) x.Contributions).ToList
-				For Each contribution In tes
+			For Each contributions In info.Settings.Select(Function(x) x.Contributions).ToList
+				For Each contribution In contributions
 					Dim contributionHelper = New Item
 					If (contribution.Name = "PSSSF.Employee") Then
 						contributionHelper.Base = Convert.ToInt32(.Earnings.Where(Function(x) x.Name = contribution.CalculateOn).Select(Function(x) x.Amount).FirstOrDefault())

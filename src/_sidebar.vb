@@ -1,11 +1,11 @@
 Public Class _sidebar
-    Private Shared lc As Dictionary(Of Integer, String) 'sidebarcomponents
-    Private Shared le As Dictionary(Of Integer, String) 'sidebarelements
-    Private Shared ls As Dictionary(Of Integer, String) 'sidebarsections
-    Private Shared lu As Dictionary(Of Integer, String) 'UIcomponents
-    Private Shared lv As Dictionary(Of Integer, String) 'Parameters
-    Private Shared ll As Dictionary(Of Integer, String)  'Panels
-    Private Shared lp As Dictionary(Of Integer, String) 'Properties
+    Private Shared sidebarComponents As Dictionary(Of Integer, String)
+    Private Shared sidebarElements As Dictionary(Of Integer, String)
+    Private Shared sidebarSections As Dictionary(Of Integer, String)
+    Private Shared uiComponents As Dictionary(Of Integer, String)
+    Private Shared parameters As Dictionary(Of Integer, String)
+    Private Shared panels As Dictionary(Of Integer, String)
+    Private Shared properties As Dictionary(Of Integer, String)
     Private Shared llc As Object
 
 
@@ -27,15 +27,15 @@ Public Class _sidebar
     Public Shared Function GetSidebar()
 
         ' Sidebar reads these shared tables, so they must be reloaded before every build.
-        lc = GetElements("SideBarComponents")
-        le = GetElements("SideBarElements")
-        ls = GetElements("SideBarSections")
-        lu = GetElements("UiComponents")
-        lv = GetElements("Parameters")
-        ll = GetElements("Panels")
+        sidebarComponents = GetElements("SideBarComponents")
+        sidebarElements = GetElements("SideBarElements")
+        sidebarSections = GetElements("SideBarSections")
+        uiComponents = GetElements("UiComponents")
+        parameters = GetElements("Parameters")
+        panels = GetElements("Panels")
         ' Union drops only identical id and name pairs; an id present in both lists under
         ' different names makes ToDictionary throw.
-        lp = GetElements("Properties").Union(GetElements("ColumnProperties")).ToDictionary(Function(p) p.Key, Function(p) p.Value)
+        properties = GetElements("Properties").Union(GetElements("ColumnProperties")).ToDictionary(Function(p) p.Key, Function(p) p.Value)
 
         Return Sidebar(_data.FullData(_data.User.Sidebar.Value, 11, True))
 
@@ -64,10 +64,10 @@ Public Class _sidebar
                         l.Add(_data.GetKey(p), _data.GetValue(p))
                     Next
 
-                ElseIf ll.ContainsKey(item.key) Then
+                ElseIf panels.ContainsKey(item.key) Then
                     ' p is registered before it is filled; SDAdd fills the same instance
                     ' afterwards, so the entry in l is complete on return.
-                    l.Add(ll(item.key), p)
+                    l.Add(panels(item.key), p)
 
                     For Each obj In _data.GetValue(item.value)
                         If Not obj.key = _data._structure.field.identif.name Then
@@ -76,16 +76,16 @@ Public Class _sidebar
                     Next
 
                 ElseIf item.key = _data._structure.sidebarcomponents.group Then
-                    l.Add(lc(item.key), DoGroup(item.value))
+                    l.Add(sidebarComponents(item.key), DoGroup(item.value))
 
-                ElseIf ls.ContainsKey(item.key) Then
+                ElseIf sidebarSections.ContainsKey(item.key) Then
                     For Each obj In _data.GetValue(item.value)
                         If Not obj.key = _data._structure.field.identif.name Then
-                            p.Add(ls(obj.key), Sidebar(obj.value))
+                            p.Add(sidebarSections(obj.key), Sidebar(obj.value))
                             ' All children of one section share p, so the section label is added
                             ' only once, by its first child.
-                            If Not l.ContainsKey(ls(item.key)) Then
-                                l.Add(ls(item.key), p)
+                            If Not l.ContainsKey(sidebarSections(item.key)) Then
+                                l.Add(sidebarSections(item.key), p)
                             End If
                         End If
                     Next
@@ -95,16 +95,16 @@ Public Class _sidebar
             Next
 
         ElseIf _object.Key = _data._structure.sidebarcomponents.CntxMenu Then
-            l.Add(lc(_object.key), _menu.Domenu(_object.value))
+            l.Add(sidebarComponents(_object.key), _menu.Domenu(_object.value))
 
-        ElseIf SQLDataProvider._object.isCollection(_data.GetKey(data)) Or lu.ContainsKey(_data.GetKey(data)) Then
+        ElseIf SQLDataProvider._object.isCollection(_data.GetKey(data)) Or uiComponents.ContainsKey(_data.GetKey(data)) Then
 
-            l.Add(lv(_object.key), p)
+            l.Add(parameters(_object.key), p)
             p.Add(_data.GetValue(data)(_data._structure.field.identif.name), _data.GetKey(data))
 
         Else
 
-            If lv.ContainsKey(_object.key) Then
+            If parameters.ContainsKey(_object.key) Then
                 Dim qp As New Dictionary(Of String, Object)
                 Dim c As Integer = 1
 
@@ -115,14 +115,14 @@ Public Class _sidebar
                     ' example three entries named Filter become Filter1, Filter2 and Filter3; a
                     ' single entry keeps the plain name.
                     If _object.value.count > 1 Then
-                        l.Add(lv(_object.key) + c.ToString, qp)
+                        l.Add(parameters(_object.key) + c.ToString, qp)
                     Else
-                        l.Add(lv(_object.key), p)
+                        l.Add(parameters(_object.key), p)
                     End If
 
                     For Each o In _data.GetValue(da)
                         If Not o.key = _data._structure.field.identif.name Then
-                            If lp.ContainsKey(o.key) Then
+                            If properties.ContainsKey(o.key) Then
                                 SDAdd(p, o)
                             Else
                                 SDAdd(p, Sidebar(o))
@@ -144,9 +144,9 @@ Public Class _sidebar
             End If
 
             For Each item In data
-                If le.ContainsKey(item.key) Then
+                If sidebarElements.ContainsKey(item.key) Then
                     p = (Sidebar(item.value))
-                    _data.GetValue(l).Add(le(item.key), p)
+                    _data.GetValue(l).Add(sidebarElements(item.key), p)
                 End If
             Next
 
@@ -173,8 +173,8 @@ Public Class _sidebar
 
 
         Else
-            ' A plain pair must have its key in lp, otherwise the lookup throws.
-            sd.add(lp(ssd.key), ssd.value)
+            ' A plain pair must have its key in properties, otherwise the lookup throws.
+            sd.add(properties(ssd.key), ssd.value)
         End If
 
     End Sub
@@ -224,7 +224,7 @@ Public Class _sidebar
 
     Public Shared Function GetViewControl(objectid As Integer)
 
-        ll = GetElements("Panels")
+        panels = GetElements("Panels")
 
         Dim viewdata As Object
 
@@ -234,9 +234,9 @@ Public Class _sidebar
 
         For Each fields In viewdata.values
             For Each item In fields
-                If ll.ContainsKey(item.key) Then
+                If panels.ContainsKey(item.key) Then
                     For Each panel In item.value
-                        viewcontrol.Add(New Objects.ViewControl With {.id = panel.key, .Name = panel.value(_data._structure.field.identif.name), .Panel = ll(item.key)})
+                        viewcontrol.Add(New Objects.ViewControl With {.id = panel.key, .Name = panel.value(_data._structure.field.identif.name), .Panel = panels(item.key)})
                     Next
                 End If
             Next

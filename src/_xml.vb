@@ -13,10 +13,10 @@ Public Class _xml
 
         ' Load throws on a missing file or malformed XML, before anything is saved.
         Dim xml As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Load(file)
-        Dim Save As New List(Of SaveDto)
+        Dim saves As New List(Of SaveDto)
         ' XDocument.ToString stores indented XML without the XML declaration.
-        Save.Add(New SaveDto With {.[Object] = objectid, .Field = field, .Value = xml.ToString, .Table = _data._structure.DataType.Xml})
-        _data.Save(Save)
+        saves.Add(New SaveDto With {.[Object] = objectid, .Field = field, .Value = xml.ToString, .Table = _data._structure.DataType.Xml})
+        _data.Save(saves)
 
     End Sub
 End Class
