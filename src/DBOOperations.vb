@@ -27,9 +27,8 @@ Module DataAccess
 
     Public Function FoxTable(qtxt As String) As DataTable
 
-        Dim dt5 As New DataTable
+        Dim table As New DataTable
         Dim adap As SqlDataAdapter
-        Dim cmd5 As New SqlConnection
 
         DbConnection()
 
@@ -38,17 +37,16 @@ Module DataAccess
 
         End If
 
-        cmd5 = cn
-        adap = New SqlDataAdapter(qtxt, cmd5)
+        adap = New SqlDataAdapter(qtxt, cn)
 
 
         ' FillSchema runs first to give the table the source's key and column types. Fill then
         ' updates rows with a matching key instead of adding duplicates.
-        adap.FillSchema(dt5, SchemaType.Source)
-        adap.Fill(dt5)
+        adap.FillSchema(table, SchemaType.Source)
+        adap.Fill(table)
 
         cn.Close()
-        Return dt5
+        Return table
 
     End Function
 #Region "Database Commands"
@@ -109,8 +107,7 @@ Module DataAccess
         Return result
     End Function
     Sub WriteDB(qtxt As String, Optional Parameter As String = Nothing)
-        Dim comm As Object = New Object
-        Dim reader As Object = New Object
+        Dim comm As Object
 
         DbConnection()
 

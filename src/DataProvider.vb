@@ -226,8 +226,7 @@ Public Class DataProvider
         If Not IsNothing(_data.User.License) Then
             ' Refuses the change if any relation already points to the new id. Returns False also
             ' when no license is set.
-            Dim idCheckExpress = _data.ds.Tables("Relation").Select("value=" & id)
-            Dim idCheck = From r In idCheckExpress Select r
+            Dim idCheck = _data.ds.Tables("Relation").Select("value=" & id)
 
             If idCheck.Any = False Then
                 _data.Change.ObjectId(oldid, id)

@@ -2,8 +2,7 @@ Imports Objects
 Imports System.Xml.Linq
 Public Class _address
     Shared Sub Upload(file As String, id As Integer)
-        Dim xml As New XDocument
-        xml = XDocument.Load(file)
+        Dim xml As XDocument = XDocument.Load(file)
         Dim saves As New List(Of SaveDto)
         ' The whole document is stored as text under the address field, keyed by the person
         ' id.
@@ -28,8 +27,7 @@ Public Class _address
             End If
         Next
         ' Newest date wins. If the person has no Personal card, the address is Nothing.
-        Dim latest = (From x In addresslist Order By x.Key Descending).FirstOrDefault.Value
-        Return latest
+        Return (From x In addresslist Order By x.Key Descending).FirstOrDefault.Value
     End Function
     Shared Function GetAddressItem(Personid As Integer, Item As String)
         ' GetAddress returns the text of a single Card element, so Card is the root here.
@@ -38,7 +36,7 @@ Public Class _address
         Dim xdoc As XDocument = Xml.Linq.XDocument.Parse(address)
         Dim select_item = xdoc.Element("Card").Elements(Item).FirstOrDefault
         If Not IsNothing(select_item) Then
-            Return xdoc.Element("Card").Elements(Item).FirstOrDefault.Attribute("Value").Value
+            Return select_item.Attribute("Value").Value
         Else
             Return Nothing
         End If

@@ -60,8 +60,7 @@ Public Class _attendance
         _exceptions = New List(Of Date)
         Try
             If Not IsNothing(payslip.Attendance) Then
-                Dim xDoc As XDocument = New XDocument
-                xDoc = XDocument.Parse(payslip.Attendance.xml)
+                Dim xDoc As XDocument = XDocument.Parse(payslip.Attendance.xml)
                 ' Each child of the root carries its date (yyyy-MM-dd) in its first attribute, and
                 ' its children hold HH:mm times. A time element with any attribute is also
                 ' recorded as an exception.

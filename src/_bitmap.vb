@@ -1,19 +1,19 @@
 Public Class _bitmap
     Public Shared Function ReadBitMap()
         Try
-            Dim mn = New Object()
+            Dim command As Object
 
             Using sqlConn As New System.Data.SqlClient.SqlConnection("Data Source=dbserver.example\PAYROLL; Initial Catalog=tran_Cydaria_Jan2022_Dec2022; Integrated Security=True")
             Dim _sqlQString As String = "select filename,file_data from hrdocuments_tran"
             sqlConn.Open()
 
 
-            mn = New System.Data.SqlClient.SqlCommand(_sqlQString, sqlConn)
-            Dim dt = mn.ExecuteReader
-            If dt.HasRows Then
+            command = New System.Data.SqlClient.SqlCommand(_sqlQString, sqlConn)
+            Dim reader = command.ExecuteReader
+            If reader.HasRows Then
 
                 Dim files As New List(Of String)
-                For Each row In dt
+                For Each row In reader
                     Dim ms As New System.IO.MemoryStream()
                     ' The name is listed even when the file data is null and nothing is written.
                     files.Add(row(0))

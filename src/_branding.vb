@@ -1,7 +1,6 @@
 Public Class _branding
     Shared SvgFiles As List(Of Hashtable)
     Public Shared Function GetNavMenu() As Object
-        Dim a As New Objects.Artwork
         Dim b As New Objects.User
         b.Employee = New Objects.Employee With {
             .id = 111111,
@@ -70,7 +69,7 @@ Public Class _branding
                 ' Leaf groups key on the name minus ".extension", then on the extension:
                 ' "logo.svg" and "logo.png" give "logo" → {svg, png}. Two files with the same
                 ' base name and extension in one folder make ToDictionary throw.
-                children = filesinsamelevel.GroupBy(Function(x) x.Name.Replace("." & x.Extension, String.Empty)).[Select](Function(x) x).ToDictionary(Function(x) x.Key, Function(x) x.Select(Function(y) y).ToDictionary(Function(z) z.Extension, Function(z) z.FileId)).ToList
+                children = filesinsamelevel.GroupBy(Function(x) x.Name.Replace("." & x.Extension, String.Empty)).ToDictionary(Function(x) x.Key, Function(x) x.ToDictionary(Function(z) z.Extension, Function(z) z.FileId)).ToList
             End If
             ' If two subfolders share a name, only the first one is kept.
             If Not Tree.ContainsKey(f.Name) Then
@@ -88,7 +87,6 @@ Public Class _branding
         Dim structureref = rst(0)(2)
 
         Dim foundparent As XElement
-        Dim rootpath = structureref
         Dim rootparts = structureref.split("\")
         For Each r As Object In rst
             Dim columnname = r(2).replace(structureref, String.Empty)
@@ -110,7 +108,7 @@ Public Class _branding
                     ' and files can be looked up by id.
                     NewNode = "id-" + r(1).ToString()
                     attr = New XAttribute("Name", r(3).ToString)
-                    NewNodeId = New XElement(NewNode.ToString)
+                    NewNodeId = New XElement(NewNode)
                     NewNodeId.Add(attr)
                     foundparent.Add(NewNodeId)
                 Else
@@ -137,7 +135,7 @@ Public Class _branding
                                 fn.Add(NewNodeId)
                             Else
                                 attr = New XAttribute("Name", filenamewithoutextension)
-                                NewNodeId = New XElement(NewNode.ToString)
+                                NewNodeId = New XElement(NewNode)
                                 NewNodeId.Add(attr)
                                 GetFileType(r, NewNodeId)
                                 foundparent.Add(NewNodeId)

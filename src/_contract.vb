@@ -48,8 +48,7 @@ Partial Public Class _contract
         ' Nothing entries are dropped first because r.Employee.id would fail on them; each
         ' employee id becomes one row listing its contracts.
         Dim q = From r In t Where Not IsNothing(r) Group By key = r.Employee.id Into c = Group Select key, Leafs = (From g In c Select g).ToList
-        Dim v = CopyToDataTable(q)
-        Return v
+        Return CopyToDataTable(q)
     End Function
 
 

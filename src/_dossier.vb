@@ -72,8 +72,7 @@ Public Class _dossier
         Dim singleDossier = _data.ds.Tables("Relation").Select("field=" & _data._structure.field.document.dossier)
         Dim lJoin = From r In dossiers Join e In singleDossier On r.id Equals e("value") Select r, e
         Dim dossierDocument = From a In lJoin Group By key = a.e("object") Into c = Group Select key, Leafs = c.Select(Function(g) g.r).ToList
-        Dim DSST = dossierDocument.CopyToDataTable
-        Return DSST
+        Return dossierDocument.CopyToDataTable
     End Function
 
     ''' <summary>

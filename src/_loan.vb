@@ -35,22 +35,19 @@ Public Class _loan
         Dim ob7 = ob6.GroupJoin(repayments.AsEnumerable, Function(a) a.a.a.a.a.b.a.r("value"), Function(rp) rp("key"), Function(a, b) New With {a, .gr = b})
         ' DefaultIfEmpty keeps loans that have no repayment group. grd(1) is the Details column,
         ' which sits after key.
-        Dim kaha = (From a In ob7
+        Return (From a In ob7
                     From grd In a.gr.DefaultIfEmpty
                     Select New Objects.Loan() With {.id = a.a.a.a.a.a.b.a.r("value"), .Employee = a.a.a.a.a.a.b.a.e("value"), .Name = a.a.a.a.a.a.b.n("value"), .Date = a.a.d("value"),
                                                     .Account = New Objects.Identity With {.id = a.a.a.a.a.a.a("value"), .Name = a.a.a.a.a.an("value")}, .Amount = a.a.a.a.m("value"), .Tenure = a.a.a.t("value"),
                                                     .Remain = a.a.a.t("value") - If(IsNothing(grd), 0, grd(1).count),
                                                     .Repayments = If(IsNothing(grd), Nothing, grd(1)), .Emi = Math.Round(.Amount / .Tenure, 2),
                                                     .Paid = If(IsNothing(.Repayments), 0, .Repayments.Sum(Function(x) x.Amount)), .Due = .Amount - .Paid}).ToList
-        Return kaha
-
     End Function
 
     Public Shared Function AsTable(info) As DataTable
         ' Builds one row per employee, with that employee's loans in Leafs.
-        Dim samaj = CustomLINQtoDataSetMethods.CopyToDataTable(From r In GetAll(info) Group By key = r.Employee Into c = Group
-                                                               Select New With {.key = key, .Leafs = (From g In c Select g).ToList})
-        Return samaj
+        Return CustomLINQtoDataSetMethods.CopyToDataTable(From r In GetAll(info) Group By key = r.Employee Into c = Group
+                                                          Select New With {.key = key, .Leafs = (From g In c Select g).ToList})
 
     End Function
 
@@ -66,7 +63,6 @@ Public Class _loan
         Dim loanGroups = (From a In byLoan
                    Let details = (From c In a.c Select New Objects.Loan With {.Date = c.d("value"), .Amount = c.m("value"), .Tenure = c.t("value")})
                    Select New With {.key = a.key, .Details = details.ToList}).ToList
-        Dim okay
         For Each loans In loanGroups
             For Each loan In loans.Details
                 loan.Repayments = New List(Of Objects.Payment)
@@ -90,7 +86,6 @@ Public Class _loan
                        repayments = (From x In r.Details Select x.Repayments).ToList
                        Select New With {.key = object_, .Details = repayments}
 
-        okay = CustomLINQtoDataSetMethods.CopyToDataTable(process2)
-        Return okay
+        Return CustomLINQtoDataSetMethods.CopyToDataTable(process2)
     End Function
 End Class

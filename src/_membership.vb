@@ -31,10 +31,9 @@ Public Class _membership
     End Function
     Public Shared Function AsTable(info As ItemDto) As DataTable
         ' Produces one row per employee, with that employee's items kept in Leafs.
-        Dim table = (From r In GetAll(info)
-                     Group By key = r.Employeeid Into c = Group
-                     Select key, Leafs = (From g In c).ToList).CopyToDataTable
-        Return table
+        Return (From r In GetAll(info)
+                Group By key = r.Employeeid Into c = Group
+                Select key, Leafs = (From g In c).ToList).CopyToDataTable
     End Function
 #Else
 #End If

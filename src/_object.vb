@@ -12,15 +12,13 @@ Module _object
         ' Every row here has the same value, so there is at most one group and SingleOrDefault
         ' cannot throw. With no rows the result is False. Otherwise it is True only when _objectid
         ' is nonzero.
-        Dim c = b.GroupBy(
+        Return b.GroupBy(
                         Function(r) r("value"),
                         Function(value, a)
                             Return New With {Key .value = value, Key .c = a.Count(Function(r) CBool(r("value")))}
                         End Function).
                         Select(Function(a) a.c > 0).
                         SingleOrDefault
-
-        Return c
 
     End Function
 
@@ -32,12 +30,10 @@ Module _object
 
         ' Joins rows pointing at _objectid to the cluster root's children. No match gives False,
         ' and more than one match throws.
-        Dim d = b.Join(c,
+        Return b.Join(c,
           Function(r) r("Object"),
           Function(p) p("value"),
           Function(r, p) p("value") > 0).SingleOrDefault
-
-        Return d
 
     End Function
 
@@ -67,10 +63,9 @@ Module _object
 
     Function HasOrderList(_objectid)
         ' Gives Nothing when there is no OrderList row, and throws if there is more than one.
-        Dim ar = ds.Tables("Relation").Select("Object=" & _objectid & " And Field = " & _structure.Element.OrderList).
+        Return ds.Tables("Relation").Select("Object=" & _objectid & " And Field = " & _structure.Element.OrderList).
                                Select(Function(r) r("value")).
                                SingleOrDefault
-        Return ar
     End Function
 
     Function Serial(_objectid As Integer)
@@ -83,9 +78,7 @@ Module _object
 
         ' Each account value is matched against the Integer rows' field. Nothing comes back when
         ' there is no match, and several matches throw.
-        Dim ar = b.Join(c, Function(r) r("value"), Function(i) i("field"), Function(r, i) i("value")).SingleOrDefault
-
-        Return ar
+        Return b.Join(c, Function(r) r("value"), Function(i) i("field"), Function(r, i) i("value")).SingleOrDefault
 
     End Function
 
@@ -98,19 +91,15 @@ Module _object
         c = ds.Tables("ShortText").Select("field=" & _structure.identif.Field.Name)
 
         ' Throws when the kind matches more than one name row.
-        Dim ar = b.Join(c, Function(r) r("value"), Function(i) i("object"), Function(r, i) i("value")).SingleOrDefault
-
-        Return ar
+        Return b.Join(c, Function(r) r("value"), Function(i) i("object"), Function(r, i) i("value")).SingleOrDefault
 
     End Function
 
     Function SysName(_objectid As Integer)
         ' Takes the first text row of any field.
-        Dim ar = dss.Tables("ShortText").Select("Object=" & _objectid).
+        Return dss.Tables("ShortText").Select("Object=" & _objectid).
                              Select(Function(r) r("value")).
                              FirstOrDefault
-
-        Return ar
     End Function
 
     Function Name(_objectid As Integer)

@@ -22,7 +22,6 @@ Partial Public Class _settings
             xdoc = XDocument.Parse(GetDBSettings(100010))
         End If
         If dt = Nothing Then dt = Today
-        Dim collection As XElement = Nothing
         Dim req = From d As XElement In (From x As XElement In xdoc.Descendants(id) Where x.Attribute("name") = name).Elements Where d.Attribute("name") = group
         Dim _buff As New Dictionary(Of String, Integer)
         ' The last Date on or before dt wins, and its sibling Set supplies the result. Set values

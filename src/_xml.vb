@@ -9,8 +9,6 @@ Imports Objects
 Public Class _xml
 
     Public Shared Sub Upload(objectid As Integer, field As Integer, file As String)
-        Dim t = _data.GetFieldType(field)
-
         ' Load throws on a missing file or malformed XML, before anything is saved.
         Dim xml As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Load(file)
         Dim saves As New List(Of SaveDto)
