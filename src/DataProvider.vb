@@ -127,7 +127,7 @@ Public Class DataProvider
         ' Maps object id to its field 101 ShortText value. No expiry is set on this hash, and it
         ' is built only when missing, so Refresh does not rebuild it.
         If Not _data.RedisDb.KeyExists(User.License & ":Names") Then
-            Dim nameRows = _data.ds.Tables("ShortText").Select("Field =101")
+            Dim nameRows = _data.ds.Tables("ShortText").Select("Field =" & _data._structure.field.identif.name)
             Dim nameEntries() = (From h In nameRows
                          Select New HashEntry(h("Object").ToString, h("value").ToString)).ToArray
 

@@ -10,7 +10,7 @@ Public Class _attendance
     Private Shared _punches As New List(Of Objects.Attendance)
     Private Shared _workSchedule As New Dictionary(Of Date, Integer)
     Private Shared _exceptions As New List(Of Date)
-    Private Shared _weekDaysCode As Array = {64, 1, 2, 4, 8, 16, 32}
+    Friend Shared _weekDaysCode As Array = {64, 1, 2, 4, 8, 16, 32}
 
     ''' <summary>
     ''' Falls back to the Office.Standard schedule. When the first contract names a schedule, it is

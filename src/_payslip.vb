@@ -31,10 +31,9 @@ Public Class _payslip
 					tempObject.Rate = 2
 					Dim workingDayRate = _rates.GetRate(0, "Overtime", o.DateStart, "Workingday", False)
 					Dim ws = _settings.GetSetting("WorkShedule", "Office", "Standard", o.DateStart)
-					Dim days() As Integer = {64, 1, 2, 4, 8, 16, 32}
 					For Each t In ws.values
 						' A working day of the schedule is paid at the working-day rate; other days keep rate 2.
-						If (days(o.DateStart.DayOfWeek) And t) Then tempObject.Rate = workingDayRate
+						If (_attendance._weekDaysCode(o.DateStart.DayOfWeek) And t) Then tempObject.Rate = workingDayRate
 						' Worked example: a salary of 1,038,000 / 10380 = 100 per minute; 90
 						' minutes × rate 2 = 18,000.
 						If (Not IsNothing(info.Employee.Contract)) Then tempObject.Amount = Math.Round(((info.Employee.Contract.First().Salary / 10380) * tempObject.Minutes) * tempObject.Rate, 2)

@@ -48,14 +48,13 @@ Partial Public Class _settings
         Dim res As New List(Of Date)
         ' Indexed by DayOfWeek, with Sunday=64 and Monday=1 through Saturday=32. A setting value
         ' is a weekday mask, so 5 means Monday and Wednesday.
-        Dim wDay As Array = {64, 1, 2, 4, 8, 16, 32}
 
         ' Both ends are included. If DateEnd is before DateStart, the list is empty.
         For indx As Long = 0 To DateDiff(DateInterval.Day, DateStart, DateEnd)
             Dim newday As Date = DateAdd(DateInterval.Day, indx, DateStart)
             ' The settings in force on DateStart apply to every day of the range.
             For Each setting In GetSetting(id, name, group, DateStart)
-                If wDay(newday.DayOfWeek) And setting.Value Then
+                If _attendance._weekDaysCode(newday.DayOfWeek) And setting.Value Then
                     ' The key is read as a time of day and joined to each matching date.
                     res.Add(Date.ParseExact(Format(newday, "yyyy-MM-dd") & " " & Format(CDate(setting.Key), "HH:mm tt"), "yyyy-MM-dd HH:mm tt", Nothing))
                 End If
@@ -67,12 +66,11 @@ Partial Public Class _settings
     Public Shared Function GetFlatShedule(ByVal id As String, ByVal name As String, ByVal group As String, ByVal period As Objects.PeriodDto)
 
         Dim res As New List(Of Date)
-        Dim wDay As Array = {64, 1, 2, 4, 8, 16, 32}
 
         For indx As Long = 0 To DateDiff(DateInterval.Day, period.DateStart, period.DateEnd)
             Dim newday As Date = DateAdd(DateInterval.Day, indx, period.DateStart)
             For Each setting In GetSetting(id, name, group, period.DateStart)
-                If wDay(newday.DayOfWeek) And setting.Value Then
+                If _attendance._weekDaysCode(newday.DayOfWeek) And setting.Value Then
                     res.Add(Date.ParseExact(Format(newday, "yyyy-MM-dd") & " " & Format(CDate(setting.Key), "HH:mm tt"), "yyyy-MM-dd HH:mm tt", Nothing))
                 End If
             Next
