@@ -28,7 +28,7 @@ Module Program
             End If
         End While
         If rest.Count = 0 Then
-            Console.Error.WriteLine("usage: Example [--server S] [--database D] [--password P] [--language N] [--sidebar N] Member [json ...]")
+            Console.Error.WriteLine("usage: Example [--server S] [--database D] [--password P] [--license L] [--language N] [--sidebar N] Member [json ...]")
             Return 2
         End If
 

@@ -11,14 +11,13 @@ Public Class _arrears
         Dim shortText = _data.ds.Tables("ShortText").Select("Field=" & _data.User.Language)
         Dim ttl_table3 = From a In ttl_table2 Join an In shortText On a.a.Item("value") Equals an.Item("object")
 
-        Dim Time = _data.ds.Tables("Time").Select("Field=" & _data._structure.field.chrono.DateStart)
-        Dim ttl_table4 = From a In ttl_table3 Join ds In Time On a.a.b.r.Item("value") Equals ds.Item("object")
+        Dim starts = _data.ds.Tables("Time").Select("Field=" & _data._structure.field.chrono.DateStart)
+        Dim ttl_table4 = From a In ttl_table3 Join ds In starts On a.a.b.r.Item("value") Equals ds.Item("object")
 
-        Dim Time2 = _data.ds.Tables("Time").Select("Field=" & _data._structure.field.chrono.DateEnd)
+        Dim ends = _data.ds.Tables("Time").Select("Field=" & _data._structure.field.chrono.DateEnd)
 
-        Dim ttlt6 = From a In ttl_table4 Join de In Time2 On a.a.a.b.r.Item("value") Equals de.Item("object")
-                    Select New Arrears With {.id = a.a.a.b.r.Item("value"), .Employeeid = a.a.a.b.e.Item("value"), .Name = a.a.an.Item("value"), .DateStart = a.ds.Item("value"), .DateEnd = de.Item("value")}
-        Return ttlt6.ToList
+        Return (From a In ttl_table4 Join de In ends On a.a.a.b.r.Item("value") Equals de.Item("object")
+                Select New Arrears With {.id = a.a.a.b.r.Item("value"), .Employeeid = a.a.a.b.e.Item("value"), .Name = a.a.an.Item("value"), .DateStart = a.ds.Item("value"), .DateEnd = de.Item("value")}).ToList
     End Function
 
     Public Shared Function AsTable(info As ItemDto) As DataTable

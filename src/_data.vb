@@ -460,14 +460,14 @@ Public Module _data
             Return n + 1
         End Function
 
-        Shared Sub Relation(a As Long, b As Long, c As Long)
-            If (a = 0 Or b = 0) = False Then
+        Shared Sub Relation(newobject As Long, newfield As Long, newvalue As Long)
+            If (newobject = 0 Or newfield = 0) = False Then
                 Dim ck As Object
-                ck = RowExists(New SaveDto With {.Object = a, .Field = b, .Value = c, .Unique = True})
+                ck = RowExists(New SaveDto With {.Object = newobject, .Field = newfield, .Value = newvalue, .Unique = True})
                 If ck Is Nothing Then
-                    Dim ct As String = "INSERT INTO [Relation]([Object], [Field], [Value]) VALUES(" & a & "," & b & "," & c & ")"
+                    Dim ct As String = "INSERT INTO [Relation]([Object], [Field], [Value]) VALUES(" & newobject & "," & newfield & "," & newvalue & ")"
                     DataAccess.WriteDB(ct, User.License)
-                    Memory.Value(a, b, c, "Relation")
+                    Memory.Value(newobject, newfield, newvalue, "Relation")
                     UpdateRedis("Relation")
                 End If
             End If
