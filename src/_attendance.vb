@@ -10,6 +10,8 @@ Public Class _attendance
     Private Shared _punches As New List(Of Objects.Attendance)
     Private Shared _workSchedule As New Dictionary(Of Date, Integer)
     Private Shared _exceptions As New List(Of Date)
+    ' Indexed by DayOfWeek, with Sunday=64 and Monday=1 through Saturday=32. A setting value
+    ' is a weekday mask, so 5 means Monday and Wednesday.
     Friend Shared _weekDaysCode As Array = {64, 1, 2, 4, 8, 16, 32}
 
     ''' <summary>

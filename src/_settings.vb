@@ -46,8 +46,6 @@ Partial Public Class _settings
     Public Shared Function GetFlatShedule(ByVal id As String, ByVal name As String, ByVal group As String, ByVal DateStart As Date, ByVal DateEnd As Date)
 
         Dim res As New List(Of Date)
-        ' Indexed by DayOfWeek, with Sunday=64 and Monday=1 through Saturday=32. A setting value
-        ' is a weekday mask, so 5 means Monday and Wednesday.
 
         ' Both ends are included. If DateEnd is before DateStart, the list is empty.
         For indx As Long = 0 To DateDiff(DateInterval.Day, DateStart, DateEnd)
